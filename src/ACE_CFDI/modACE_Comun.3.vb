@@ -5,7 +5,7 @@ Partial Module modACE_Comun
     ''' Resolves parentheses from the innermost group outward, replacing each group by its value,
     ''' then hands the remaining flat text to EvalFunc. Empty text returns 0.
     ''' </summary>
-    Public Function EvalCM(ByVal sValStr As String, ByVal cmErr As Long) As Double
+    Public Function EvalCM(ByVal sValStr As String, ByRef cmErr As Long) As Double
         Dim vValorActual As Double
         Dim vValOpers As String
         Dim lPosI, lPosF, Pos As Long

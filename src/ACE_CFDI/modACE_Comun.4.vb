@@ -293,8 +293,8 @@ Partial Module modACE_Comun
     ''' </summary>
     Private Sub subCond1erOp(ByVal sCond As String,
                              ByVal lInicioBusq As Long,
-                             ByVal lLenCond As Long,
-                             ByVal lInicioCond As Long,
+                             ByRef lLenCond As Long,
+                             ByRef lInicioCond As Long,
                              Optional ByVal byTipo As Byte = 0)
 
 

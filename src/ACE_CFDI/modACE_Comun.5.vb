@@ -8,7 +8,7 @@ Partial Module modACE_Comun
     ''' lInicioBusq.
     ''' </summary>
     Private Sub subCondLastOp(sCond As String, lInicioBusq As Long, _
-                              lLenCond As Long, lInicioCond As Long, _
+                              ByRef lLenCond As Long, ByRef lInicioCond As Long, _
                               Optional byTipo As Byte = 0)
 
         On Error Resume Next

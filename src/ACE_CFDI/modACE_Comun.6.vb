@@ -456,7 +456,7 @@ Partial Module modACE_Comun
                     ' Número con decimales minimo, définidos por el usuario
                     lI = CLng(Mid$(sTipo, Len("MILD") + 1))
                     If lI > 0 And Fix(dNumAct) <> dNumAct Then
-                        sNumFrm = "#,##0." & StrDup(lI, "#")
+                        sNumFrm = "#,##0." & StrDup(CInt(lI), "#")
                     Else
                         sNumFrm = "#,##0"
                     End If
@@ -465,7 +465,7 @@ Partial Module modACE_Comun
                     ' Número con decimales fijos, definidos por el usuario
                     lI = CLng(Mid$(sTipo, Len("MILF") + 1))
                     If lI > 2 Then
-                        sNumFrm = "#,##0.00" & StrDup(lI - 2, "#")
+                        sNumFrm = "#,##0.00" & StrDup(CInt(lI - 2), "#")
                     Else
                         sNumFrm = "#,##0.00"
                     End If

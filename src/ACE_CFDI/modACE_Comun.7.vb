@@ -134,7 +134,8 @@ Partial Module modACE_Comun
                 Return "Cero " & Tipo & " " & Numero
             End If
         End If
-        'Analizar los Miles de Millones
+        'Analizar los Miles de Millones (el ciclo reutiliza Numero, los centavos quedan en sCentavos)
+        Dim sCentavos As String = Numero
         Grandes = 1
         Do
             ' Each pass pads the integer to Grandes*3 digits and keeps the leftmost three. For
@@ -190,7 +191,7 @@ Partial Module modACE_Comun
             CifraEnLetra = Replace(CifraEnLetra, "un Millones", "Un Millón")
         End If
         ' This capitalises the first letter of the amount.
-        CifraEnLetra = Left$(UCase$(CifraEnLetra), 1) & Mid$(CifraEnLetra, 2) & " " & If(sMoneda <> "", "", Tipo & " ") & Numero
+        CifraEnLetra = Left$(UCase$(CifraEnLetra), 1) & Mid$(CifraEnLetra, 2) & " " & If(sMoneda <> "", "", Tipo & " ") & sCentavos
         Return CifraEnLetra
     End Function
     Private Function Cant_1a999(Cantidad As Long) As String
@@ -474,10 +475,10 @@ Partial Module modACE_Comun
                                        sMsgMax As String,
                                        sMsgMin As String,
                                        sTitMsg As String,
-                                       boCancel As Boolean,
-                                       boSalir As Boolean,
+                                       ByRef boCancel As Boolean,
+                                       ByRef boSalir As Boolean,
                                        fFechaDef As Date,
-                                       ByVal boEnProceso As Boolean,
+                                       ByRef boEnProceso As Boolean,
                                        Optional boCeroCancel As Boolean = False) As Date
         On Error Resume Next
         boSalir = True 'Le decimos que por el momento tenemos que salirnos

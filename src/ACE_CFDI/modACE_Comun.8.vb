@@ -14,7 +14,7 @@ Partial Module modACE_Comun
     ''' Returns True when the text holds any listed sequence, which is what UTF-8 bytes for accented
     ''' characters look like when read as single-byte text. Empty input returns False.
     ''' </summary>
-    Private Function isUTF8(ByVal ptstr As String)
+    Friend Function isUTF8(ByVal ptstr As String)
         Dim i, j As Integer
         Dim arr
         Dim CadErr As String
@@ -82,7 +82,7 @@ Partial Module modACE_Comun
         DecodeUTF8 = s
     End Function
 
-    Private Function Utf8Iso(ByVal vsStr As String)
+    Friend Function Utf8Iso(ByVal vsStr As String)
         Dim sRegresa As String
 
         ' The innermost Replace runs first, so when two patterns overlap, the one nearer the input

@@ -4,7 +4,7 @@ Namespace SELBEVIO
 Partial Module modACE_Comun
     Public Function pfcTB_Num_Validar(ctrNumerico As Control, dValor As Double, sFormat As String, boPorcentaje As Boolean, _
                                       dValorMax As Double, dValorMin As Double, sMsgMax As String, sMsgMin As String, _
-                                      sTitMsg As String, boCancel As Boolean, boSalir As Boolean, boEnProceso As Boolean, _
+                                      sTitMsg As String, ByRef boCancel As Boolean, ByRef boSalir As Boolean, ByRef boEnProceso As Boolean, _
                                       Optional byEstado As Byte = 1) As Double
         ' Any failing statement is skipped, so a failed CVDoble leaves dValor at the value passed
         ' in.
@@ -32,7 +32,7 @@ Partial Module modACE_Comun
             If Not boCompleja Then dValor = CVDoble(sValor)
             If boCompleja Then
                 lError = 0
-                dValor = EvalCM(sValor, lError)
+                dValor = EvalCM(ctrNumerico.Text, lError)
                 If lError <> 0 Then
                     MsgBox("No se puede Evaluar la Función...", MsgBoxStyle.Critical, sTitMsg)
                     boCancel = True

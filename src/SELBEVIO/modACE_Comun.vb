@@ -452,7 +452,7 @@ Partial Module modACE_Comun
         ' FindExecutable fills the 255-character buffer with a null-terminated path, and the text
         ' after the null is cut off on the next line.
         findres = FindExecutable(sNomArch, sPath, s)
-        s = Mid$(s, 1, InStr(s, Chr$(0)) - 1)
+        s = Mid$(s, 1, InStr(s, Chr(0)) - 1)
 
         If s = "" And Path.GetExtension(s) = ".xml" Then
             s = Environment.GetEnvironmentVariable("WinDir") & "\notepad.exe"
