@@ -15,14 +15,19 @@ Friend Module Ayudas
 
     ''' <summary>
     ''' Corre la acción y cierra cada ventana modal (MsgBox) que abra; devuelve sus títulos.
+    ''' alVer recibe en cada vuelta las demás ventanas abiertas.
     ''' </summary>
-    Friend Function ConMensajes(accion As Action, Optional respuesta As DialogResult = DialogResult.OK) As List(Of String)
+    Friend Function ConMensajes(accion As Action, Optional alVer As Action(Of Form) = Nothing) As List(Of String)
         Dim titulos As New List(Of String)
-        Dim t As New Timer With {.Interval = 50}
+        Dim t As New Timer With {.Interval = 10}
         AddHandler t.Tick, Sub()
-                               For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList()
-                                   titulos.Add(f.Text)
-                                   f.DialogResult = respuesta
+                               For Each f In Application.OpenForms.Cast(Of Form).ToList()
+                                   If f.Modal Then
+                                       titulos.Add(f.Text)
+                                       f.DialogResult = DialogResult.OK
+                                   ElseIf alVer IsNot Nothing Then
+                                       alVer(f)
+                                   End If
                                Next
                            End Sub
         t.Start()
@@ -33,6 +38,28 @@ Friend Module Ayudas
             t.Dispose()
         End Try
         Return titulos
+    End Function
+
+    ''' <summary>
+    ''' Espera hasta 10 s a que se cumpla la condición.
+    ''' </summary>
+    Friend Function Esperar(condicion As Func(Of Boolean)) As Boolean
+        For i = 1 To 200
+            If condicion() Then Return True
+            Threading.Thread.Sleep(50)
+        Next
+        Return condicion()
+    End Function
+
+    ''' <summary>
+    ''' Corre un programa de la máquina y devuelve su salida.
+    ''' </summary>
+    Friend Function Correr(sExe As String, sArgs As String) As String
+        Using p = Process.Start(New ProcessStartInfo(sExe, sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim s = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return s
+        End Using
     End Function
 
 End Module

@@ -303,6 +303,7 @@ Public Class ComunTests
             Assert.Equal(50, frm.Progreso1.Value)
             frm.btCancelar.PerformClick()
             Assert.Equal("Progreso-Cancelar", SELBEVIO.modACE_Comun.gsTexto)
+            SELBEVIO.modACE_Comun.gsTexto = ""
         End Using
     End Sub
 

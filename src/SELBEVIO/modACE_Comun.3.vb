@@ -212,10 +212,11 @@ NotificaError:
             Dim smtp As SmtpClient = New SmtpClient()
             smtp.UseDefaultCredentials = False
             smtp.Credentials = New System.Net.NetworkCredential("avisos@despachofiscal.example", "<SMTP_PASSWORD>")
-            ' Port 587 with EnableSsl upgrades the connection through STARTTLS.
-            smtp.Port = 587
+            ' Port 587 with EnableSsl upgrades the connection through STARTTLS. Servidor and Puerto
+            ' under SELBEVIO/Correo point it at another server.
+            smtp.Port = CInt(GetSetting("SELBEVIO", "Correo", "Puerto", "587"))
             smtp.EnableSsl = True
-            smtp.Host = "smtp.gmail.com"
+            smtp.Host = GetSetting("SELBEVIO", "Correo", "Servidor", "smtp.gmail.com")
 
             If boMostrarProceso = True Then pfaProceso("Enviando correo electrónico a: " & mailMessage.To(0).ToString, 40)
             smtp.Send(mailMessage)
@@ -288,7 +289,7 @@ NotificaError:
                 ' Re-encodes only when the accented phrase is not found but its unaccented prefix
                 ' is found past the first character.
                 If InStr(sXML_Text, "Pago en una sola exhibición", vbTextCompare) < 1 And InStr(sXML_Text, "Pago en una sola exhibici", vbTextCompare) > 1 Then
-                    If Not isUTF8(sXML_Text) Then
+                    If isUTF8(sXML_Text) Then
                         sXML_Text = Utf8Iso(sXML_Text)
                         System.IO.File.WriteAllText(_Files(lX), sXML_Text, System.Text.Encoding.UTF8)
                     End If

@@ -276,6 +276,7 @@ int64_t FindExecutableA(const char *file, const char *dir, char *result)
     while (path && *path) {
         const char *c = strchr(path, ':');
         size_t n = c ? (size_t)(c - path) : strlen(path);
+        while (n > 1 && path[n - 1] == '/') n--;
         snprintf(cand, sizeof cand, "%.*s/xdg-open", (int)n, path);
         if (access(cand, X_OK) == 0) {
             strcpy(result, cand);
