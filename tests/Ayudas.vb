@@ -7,9 +7,9 @@ Friend Module Ayudas
         Return s & "/"
     End Function
 
-    Friend Function IniTemp(sTexto As String) As String
+    Friend Function IniTemp(ParamArray lineas() As String) As String
         Dim s = CarpetaTemp() & "prueba.ini"
-        File.WriteAllText(s, sTexto.Replace("|", vbCrLf))
+        File.WriteAllLines(s, lineas)
         Return s
     End Function
 

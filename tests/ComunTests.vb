@@ -6,7 +6,7 @@ Public Class ComunTests
 
     <Fact>
     Public Sub IniLeeGuardaYPartePorGrupos()
-        Dim sIni = IniTemp("[ACE]|Programa = 1 |[Emisor]|Nombre=Ñandú|")
+        Dim sIni = IniTemp("[ACE]", "Programa = 1 ", "[Emisor]", "Nombre=Ñandú")
         Assert.Equal("1", pfwIni_Leer(sIni, "ace", "PROGRAMA"))
         Assert.Equal("Ñandú", pfwIni_Leer(sIni, "Emisor", "Nombre"))
         Assert.Equal("-", pfwIni_Leer(sIni, "ACE", "Falta", "-"))

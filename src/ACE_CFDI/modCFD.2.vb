@@ -230,7 +230,7 @@ Partial Module modCFD
 					' Type "019" reads its overtime detail as groups of four: days, hour type,
 					' hours and amount paid. A missing key leaves HorasExtra unset.
 					If sRegistro(i) = "019" Then ' Horas Extras
-						sValores = pfwIni_LeerGrupo(sArchivoIni, sSeccion, String.Concat("NM", iNum, "_HorasExtra_", Format(lTotalPercepciones, "00")), "")
+						sValores = pfwIni_LeerGrupo(sArchivoIni, sSeccion, String.Concat("NM", CStr(iNum), "_HorasExtra_", Format(lTotalPercepciones, "00")), "")
 						If sValores <> "" Then
 							Dim sHoras() As String = Split(sValores, "||", -1, CompareMethod.Text)
 							Dim horas As New List(Of NominaPercepcionesPercepcionHorasExtra)
@@ -245,7 +245,7 @@ Partial Module modCFD
 							percepcion.HorasExtra = horas.ToArray()
 						End If
 					ElseIf sRegistro(i) = "045" Then ' Acciones o Títulos
-						sValores = pfwIni_LeerGrupo(sArchivoIni, sSeccion, String.Concat("NM", iNum, "_AccionesOTitulos_", Format(lTotalPercepciones, "00")), "")
+						sValores = pfwIni_LeerGrupo(sArchivoIni, sSeccion, String.Concat("NM", CStr(iNum), "_AccionesOTitulos_", Format(lTotalPercepciones, "00")), "")
 						If sValores <> "" Then
 							Dim sAccionesOTitulos() As String = Split(sValores, "||", -1, CompareMethod.Text)
 							Dim accionesOTitulos As New NominaPercepcionesPercepcionAccionesOTitulos

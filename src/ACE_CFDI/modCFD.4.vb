@@ -183,7 +183,7 @@ Partial Module modCFD
         aux1 = Split(buff1, "|", -1, CompareMethod.Text)
 
         comple1_18_2 = New NotariosPublicosDatosAdquiriente()
-        comple1_18.CoproSocConyugalE = If(aux1(0) = "Si",
+        comple1_18_2.CoproSocConyugalE = If(aux1(0) = "Si",
                                           NotariosPublicosDatosEnajenanteCoproSocConyugalE.si,
                                           NotariosPublicosDatosEnajenanteCoproSocConyugalE.no)
         If aux1(0) = "Si" Then
