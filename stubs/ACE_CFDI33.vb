@@ -62,7 +62,12 @@ Namespace ACE_CFDI33
                 Case CFDI_Complementos.NotariosPublicos : sPrefijo = "notariospublicos" : sXsd = "notariospublicos/notariospublicos.xsd"
                 Case CFDI_Complementos.VehiculoUsado : sPrefijo = "vehiculousado" : sXsd = "vehiculousado/vehiculousado.xsd"
                 Case CFDI_Complementos.INE : sPrefijo = "ine" : sXsd = "ine/ine11.xsd"
-                Case Else : sPrefijo = "cartaporte20" : sXsd = "CartaPorte/CartaPorte20.xsd"
+                Case Else
+                    ' Carta Porte 2.0, 3.0 o 3.1: la versión la dice el namespace del objeto
+                    Dim sNs = CType(Attribute.GetCustomAttribute(complemento.GetType(), GetType(Serialization.XmlRootAttribute)), Serialization.XmlRootAttribute).Namespace
+                    sXsd = sNs.Substring(sNs.LastIndexOf("/"c) + 1)
+                    sPrefijo = LCase(sXsd)
+                    sXsd = "CartaPorte/" & sXsd & ".xsd"
             End Select
             Return ACE_Util.XmlComplemento.Crea(complemento, sPrefijo, SITIO & sXsd, schema)
         End Function
