@@ -1,6 +1,9 @@
-' Stand-in for the maker's ACE_CFDI40 library (the CFDI 4.0 model): the complement flags and
-' CFDI_CreaComplemento in the form that takes the complement's namespace URL (withholdings).
+' Stand-in for the maker's ACE_CFDI40 library: the complement flags, CFDI_CreaComplemento in the
+' form that takes the complement's namespace URL (withholdings), and the building, sealing and
+' stamping of 4.0 invoices and Retenciones 2.0 (CFDI_Sellado).
+Imports System.Windows.Forms
 Imports System.Xml
+Imports ACE_Util
 
 Namespace ACE_CFDI40
 
@@ -33,6 +36,31 @@ Namespace ACE_CFDI40
         Public Shared Function CFDI_CreaComplemento(sUrl As String, complemento As Object, ByRef schema As String) As XmlElement
             Dim sNombre = sUrl.Substring(sUrl.LastIndexOf("/"c) + 1)
             Return ACE_Util.XmlComplemento.Crea(complemento, sNombre, sUrl & "/" & sNombre & ".xsd", schema)
+        End Function
+
+        ''' <summary>
+        ''' Arma el XML 4.0 con sus complementos, lo sella con el CSD, lo timbra si boTimbrado y lo
+        ''' guarda en sNomArchivo. La adenda, el CSD en base 64 y el API_KEY del PAC no se usan aquí.
+        ''' </summary>
+        Public Shared Function CFDI_CreaXML(comprobante As Comprobante, certificado As Certificado, sNomArchivo As String, API_KEY As String,
+                                            boTimbrado As Boolean, complementoXML As List(Of XmlElement), complementos As Complementos,
+                                            sPathApp As String, xsiSchemaLocation As String, boRetenciones As Boolean, sArchivoIni As String,
+                                            EsVersionParaAdenda As Integer, CSD64 As String, bCSDSE As Boolean, bAdenda As Boolean,
+                                            configuracion As CFDI_Configuracion, proceso As Form, timbre As TimbreFiscalDigital,
+                                            ByRef cadenaOriginal As String, ByRef advertencias As String) As Boolean
+            Return CFDI_Sellado.CreaXML(comprobante, "cfdi", certificado, sNomArchivo, boTimbrado, complementoXML, xsiSchemaLocation, configuracion, timbre, cadenaOriginal, advertencias)
+        End Function
+
+        ''' <summary>
+        ''' Lo mismo para una retención (Retenciones 2.0).
+        ''' </summary>
+        Public Shared Function CFDI_CreaXML_Retenciones(retencion As ACE_Timbrado.Retenciones20.Retenciones, certificado As Certificado, sNomArchivo As String,
+                                                        API_KEY As String, boTimbrado As Boolean, complementoXML As List(Of XmlElement),
+                                                        complementos As ACE_Timbrado.Retenciones20.Timbrado.ComplementosRetenciones,
+                                                        sPathApp As String, xsiSchemaLocation As String, boRetenciones As Boolean, sArchivoIni As String,
+                                                        proceso As Form, timbre As TimbreFiscalDigital,
+                                                        ByRef cadenaOriginal As String, ByRef advertencias As String) As Boolean
+            Return CFDI_Sellado.CreaXML(retencion, "retenciones", certificado, sNomArchivo, boTimbrado, complementoXML, xsiSchemaLocation, New CFDI_Configuracion, timbre, cadenaOriginal, advertencias)
         End Function
 
     End Class

@@ -1,7 +1,41 @@
-' Stand-in for the maker's ACE_Timbrado library: the Retenciones 2.0 model, with SAT's element and
+' Stand-in for the maker's ACE_Timbrado library: the stamping programs, the building, sealing and
+' stamping of 3.3 invoices (CFDI_Sellado), the Retenciones 2.0 model, with SAT's element and
 ' attribute names and namespace, and the flags of the withholding complements.
+Imports System.Windows.Forms
 Imports System.Xml
 Imports System.Xml.Serialization
+Imports ACE_Util
+
+Namespace ACE_Timbrado
+
+    ''' <summary>
+    ''' Programa que timbra: ACE/programa 1, 2 o 3 del INI.
+    ''' </summary>
+    Public Enum Programas
+        Facturaw = 1
+        api = 2
+        NM = 3
+    End Enum
+
+End Namespace
+
+Namespace ACE_Timbrado.Timbrado
+
+    Public Module modTimbrado
+        ''' <summary>
+        ''' Arma el XML 3.3 con sus complementos, lo sella con el CSD, lo timbra si boTimbrado y lo
+        ''' guarda en sNomArchivo, como CFDI_CreaXML de 4.0.
+        ''' </summary>
+        Public Function CFDI_CreaXML(comprobante As ACE_CFDI33.Comprobante, certificado As Certificado, sNomArchivo As String, API_KEY As String,
+                                     boTimbrado As Boolean, complementoXML As List(Of XmlElement), complementos As ACE_CFDI33.ACE_CFDIv33.Complementos,
+                                     sPathApp As String, xsiSchemaLocation As String, programa As Programas, realizadoPor As String,
+                                     sArchivoIni As String, configuracion As CFDI_Configuracion, proceso As Form,
+                                     timbre As ACE_CFDI33.TimbreFiscalDigital, ByRef cadenaOriginal As String, ByRef advertencias As String) As Boolean
+            Return CFDI_Sellado.CreaXML(comprobante, "cfdi", certificado, sNomArchivo, boTimbrado, complementoXML, xsiSchemaLocation, configuracion, timbre, cadenaOriginal, advertencias)
+        End Function
+    End Module
+
+End Namespace
 
 Namespace ACE_Timbrado.Retenciones20
 

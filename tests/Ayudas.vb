@@ -62,4 +62,46 @@ Friend Module Ayudas
         End Using
     End Function
 
+    ''' <summary>
+    ''' Copia el INI de data/ a una carpeta nueva, porque las corridas escriben en él, y deja ahí
+    ''' sArchivoIni y gsPathApp. El CSD sigue en data/csd.
+    ''' </summary>
+    Friend Function PrepararIni(sNombre As String) As String
+        Dim sDir = CarpetaTemp()
+        File.Copy("data/" & sNombre, sDir & sNombre)
+        ACE_CFDI.modACE_Comun.pfwIni_Guardar(sDir & sNombre, "Certificado", "Ruta", Path.GetFullPath("data/csd"))
+        ACE_CFDI.modCFD.sArchivoIni = sDir & sNombre
+        ACE_CFDI.modCFD.gsPathApp = sDir
+        Return sDir & sNombre
+    End Function
+
+    ''' <summary>
+    ''' Llama una función Private de modCFD; args queda con los valores ByRef que devuelve.
+    ''' </summary>
+    Friend Function Privada(sNombre As String, args() As Object) As Object
+        Return GetType(ACE_CFDI.modCFD).GetMethod(sNombre, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, args)
+    End Function
+
+    ''' <summary>
+    ''' Cadena original del XML guardado, con la hoja XSLT que usa el sellado.
+    ''' </summary>
+    Friend Function CadenaOriginal(doc As Xml.XmlDocument) As String
+        Dim xslt As New Xml.Xsl.XslCompiledTransform
+        xslt.Load(Xml.XmlReader.Create(GetType(ACE_Util.Certificado).Assembly.GetManifestResourceStream("cadenaoriginal.xslt")))
+        Dim sw As New StringWriter
+        xslt.Transform(doc, Nothing, sw)
+        Return sw.ToString()
+    End Function
+
+    ''' <summary>
+    ''' True si el Sello del comprobante verifica con el certificado de prueba sobre la cadena original.
+    ''' </summary>
+    Friend Function SelloValido(raiz As Xml.XmlElement, sCadena As String) As Boolean
+        Dim cer As New Security.Cryptography.X509Certificates.X509Certificate2("data/csd/csd.cer")
+        Assert.Equal(Convert.ToBase64String(cer.RawData), raiz.GetAttribute("Certificado"))
+        Return Security.Cryptography.X509Certificates.RSACertificateExtensions.GetRSAPublicKey(cer).VerifyData(
+            Text.Encoding.UTF8.GetBytes(sCadena), Convert.FromBase64String(raiz.GetAttribute("Sello")),
+            Security.Cryptography.HashAlgorithmName.SHA256, Security.Cryptography.RSASignaturePadding.Pkcs1)
+    End Function
+
 End Module

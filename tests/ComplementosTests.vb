@@ -161,7 +161,7 @@ Public Class ComplementosTests
 
     <Fact>
     Public Sub LeyendasFiscales()
-        Dim el = Construir({"[Complementos]", "Compl_LeyFiscal=|1.0|x|Artículo 1|Ley del ISR|Texto de la leyenda"},
+        Dim el = Construir({"[Complementos]", "Compl_LeyFiscal=Compl_LeyFiscal||1.0||1||Artículo 1||Ley del ISR||Texto de la leyenda"},
             Function() pfrCFDI_Complementos_LeyendasFiscales(lista, BASE, schema, c33, c40, sError), "http://www.sat.gob.mx/leyendasFiscales", ACE_CFDIv33.Complementos.LeyendasFiscales)
         Assert.Equal("1.0", el.GetAttribute("version"))
         Assert.Equal("Texto de la leyenda", Nodo(el, "c:Leyenda").GetAttribute("textoLeyenda"))

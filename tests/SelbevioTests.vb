@@ -90,7 +90,7 @@ Public Class SelbevioTests
         Assert.Contains("dos.xml", srv.Mensaje)
         Assert.Equal("Enviando correo electrónico a: soporte@despachofiscal.example|40", srv.EstadoAlEnviar)
         Assert.Equal("Progreso||Descargar", gsTexto)
-        Assert.Empty(Application.OpenForms.OfType(Of frmUTC_Proceso))
+        Assert.Empty(Application.OpenForms.OfType(Of frmUTC_Proceso).Where(Function(f) f.Text.StartsWith("Enviando correo")))
     End Sub
 
     <Fact>

@@ -56,7 +56,7 @@ Friend Class ServidorSmtp
                 ElseIf sCmd.StartsWith("AUTH") Then
                     w.WriteLine("235 ok")
                 ElseIf sCmd.StartsWith("MAIL FROM") Then
-                    Dim frm = Application.OpenForms.OfType(Of frmUTC_Proceso).FirstOrDefault()
+                    Dim frm = Application.OpenForms.OfType(Of frmUTC_Proceso).LastOrDefault(Function(f) f.Text.StartsWith("Enviando correo"))
                     If frm IsNot Nothing Then EstadoAlEnviar = frm.lbEstado.Text & "|" & frm.Progreso1.Value
                     w.WriteLine("250 ok")
                 ElseIf sCmd = "DATA" Then

@@ -347,10 +347,10 @@ Partial Module modCFD
 
         Dim sSeccion As String = "Complementos"
 
-        ' Unlike the other two settings, this one is split on a single "|". For example,
-        ' "|1.0|x|disp|norma|texto" gives version "1.0" at index 1, skips index 2, and fills the
-        ' legend from indexes 3 to 5.
-        Dim oDatos() As String = Split(pfwIni_Leer(sArchivoIni, sSeccion, "Compl_LeyFiscal", ""), "|", -1, CompareMethod.Text)
+        ' Split on "||" like the other two settings, the form whose "Compl_LeyFiscal||1.0" start
+        ' turns the complement on. For example, "Compl_LeyFiscal||1.0||x||disp||norma||texto" gives
+        ' version "1.0" at index 1, skips index 2, and fills the legend from indexes 3 to 5.
+        Dim oDatos() As String = Split(pfwIni_Leer(sArchivoIni, sSeccion, "Compl_LeyFiscal", ""), "||", -1, CompareMethod.Text)
 
         Dim Complemento As LeyendasFiscales = New LeyendasFiscales()
 

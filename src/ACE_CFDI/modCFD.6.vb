@@ -17,6 +17,7 @@ Partial Module modCFD
         Dim Org As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
         Dim xsiSchemaLocation As String = "http://www.sat.gob.mx/cfd/3 http://www.sat.gob.mx/sitio_internet/cfd/3/cfdv33.xsd"
         Dim proceso As New frmUTC_Proceso
+        frmProceso = proceso
         Dim timbre_programa As ACE_Timbrado.Programas
         Dim programa As String = pfwIni_Leer(sArchivoIni, "ACE", "programa", "0")
         Dim API_KEY As String = pfwIni_Leer(sArchivoIni, "CFDI", "API_KEY", "-")
@@ -39,7 +40,7 @@ Partial Module modCFD
                 timbre_programa = ACE_Timbrado.Programas.NM
             Case Else
                 sError = "No se puede localizar el programa seleccionado"
-                pfrCFDIv33c = True
+                pfrCFDIv33c = False
                 Exit Function
         End Select
         ' Any FechaT on or after the cut-off ends the run with False before anything is built.
@@ -159,6 +160,7 @@ Partial Module modCFD
         Dim Org As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
         Dim xsiSchemaLocation As String = "http://www.sat.gob.mx/cfd/3 http://www.sat.gob.mx/sitio_internet/cfd/3/cfdv33.xsd"
         Dim proceso As New frmUTC_Proceso
+        frmProceso = proceso
         Dim timbre_programa As ACE_Timbrado.Programas
         Dim programa As String = pfwIni_Leer(sArchivoIni, "ACE", "programa", "0")
         Dim realizadoPor As String = pfwIni_Leer(sArchivoIni, "ACE", "realizadoPor", "")
@@ -186,7 +188,7 @@ Partial Module modCFD
                 End If
             Case Else
                 sError = "No se puede localizar el programa seleccionado"
-                pfrCFDIv33w = True
+                pfrCFDIv33w = False
                 Exit Function
         End Select
         Dim CFDI_Configuracion As New CFDI_Configuracion

@@ -9,7 +9,7 @@ Partial Module modCFD
     ' repite lleva su número de tres cifras (Ubicaciones_001, Ubicaciones_002...), y CVGrupoCantidad
     ' cuenta esos números seguidos; el subgrupo de la entrada K lleva además el número de K
     ' (Pedimentos_007_001 es el primer pedimento de la mercancía 7).
-    '   [Compl_CartaPorte_DatosGenerales]        Datos
+    '   [Compl_CartaPorte_DatosGenerales]        Version (2.0, 3.0 o 3.1: la versión que se arma), Datos
     '   [Compl_CartaPorte_Ubicaciones]           Ubicaciones_nnn, Domicilio_nnn
     '   [Compl_CartaPorte_Mercancias]            Datos (totales), Mercancias_kkk, Pedimentos_kkk_nnn,
     '                                            GuiasIdentificacion_kkk_nnn, CantTrans_kkk_nnn,
@@ -70,7 +70,9 @@ Partial Module modCFD
     End Function
 
     Public Function pfCartaPorte_DatosGenerales(ByVal sArchivoIni As String, ByRef sKeyUbicacion() As String, ByRef sKeyFiguraTransporte() As String, ByRef sDatos As Dictionary(Of String, String), ByVal bVisible As Boolean, ByVal iVersion As Integer) As Boolean
-        Return pfCartaPorte_Nodo(sArchivoIni, "DatosGenerales", "Datos", sDatos)
+        If pfCartaPorte_Nodo(sArchivoIni, "DatosGenerales", "Datos", sDatos) Then Return True
+        sDatos("Version") = pfwIni_Leer(sArchivoIni, "Compl_CartaPorte_DatosGenerales", "Version", "")
+        Return False
     End Function
 
     Public Function pfCartaPorte_Ubicaciones(ByVal sArchivoIni As String, ByVal iUbicacion As Integer, ByRef sKeyUbicacion() As String, ByRef sKeyFiguraTransporte() As String, ByRef sDatos As Dictionary(Of String, String), ByVal bVisible As Boolean) As Boolean

@@ -138,8 +138,10 @@ int GetPrivateProfileStringW(const uint16_t *wsect, const uint16_t *wkey, const 
     char *txt = file ? read_file(file, &len) : NULL;
     const char *vb, *ve, *lb, *le, *se;
     int n;
-    if (txt && sect && ini_find(txt, sect, key, &vb, &ve, &lb, &le, &se) == 2)
+    if (txt && sect && ini_find(txt, sect, key, &vb, &ve, &lb, &le, &se) == 2) {
+        if (ve - vb >= 2 && (*vb == '"' || *vb == '\'') && ve[-1] == *vb) { vb++; ve--; }   /* quotes go */
         n = copy_out(ret, size, vb, ve - vb);
+    }
     else
         n = copy_out(ret, size, def ? def : "", def ? strlen(def) : 0);
     free(txt); free(sect); free(key); free(def); free(file);
