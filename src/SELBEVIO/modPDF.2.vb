@@ -459,7 +459,9 @@ Partial Module modPDF
         dAnchoReal = dIniIzq
         iConta = 1
         ' There are four optional values, each printed only when it is positive or flagged as
-        ' specified. The fourth comes from Remanente rather than DividOUtil.
+        ' specified. The fourth comes from Remanente rather than DividOUtil; Choose reads all four,
+        ' so a JSON without Remanente gets an empty one, which is not printed.
+        If objDatosDividendos.Remanente Is Nothing Then objDatosDividendos.Remanente = New DividendosRemanente
         Do While iConta <= 4
 
             Dim dDato As Double
