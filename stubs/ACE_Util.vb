@@ -64,12 +64,19 @@ Namespace ACE_Util
             Dim raiz = CType(Attribute.GetCustomAttribute(complemento.GetType(), GetType(XmlRootAttribute)), XmlRootAttribute)
             Dim espacios As New XmlSerializerNamespaces
             espacios.Add(sPrefijo, raiz.Namespace)
+            schema = raiz.Namespace & " " & sXsd
+            Return Serializa(complemento, espacios).DocumentElement
+        End Function
+
+        ''' <summary>
+        ''' El objeto serializado, con sus prefijos, en un XmlDocument nuevo.
+        ''' </summary>
+        Friend Function Serializa(objeto As Object, espacios As XmlSerializerNamespaces) As XmlDocument
             Dim doc As New XmlDocument
             Using w = doc.CreateNavigator().AppendChild()
-                Call New XmlSerializer(complemento.GetType()).Serialize(w, complemento, espacios)
+                Call New XmlSerializer(objeto.GetType()).Serialize(w, objeto, espacios)
             End Using
-            schema = raiz.Namespace & " " & sXsd
-            Return doc.DocumentElement
+            Return doc
         End Function
     End Module
 

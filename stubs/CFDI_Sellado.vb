@@ -41,10 +41,7 @@ Namespace ACE_Util
                 Dim espacios As New XmlSerializerNamespaces
                 espacios.Add(sPrefijo, sNs)
                 espacios.Add("xsi", XSI)
-                Dim doc As New XmlDocument
-                Using w = doc.CreateNavigator().AppendChild()
-                    Call New XmlSerializer(oComprobante.GetType()).Serialize(w, oComprobante, espacios)
-                End Using
+                Dim doc = XmlComplemento.Serializa(oComprobante, espacios)
                 Dim raiz = doc.DocumentElement
                 raiz.SetAttribute("schemaLocation", XSI, xsiSchemaLocation)
                 If Complemento(raiz, sPrefijo, sNs, False) Is Nothing AndAlso complementoXML IsNot Nothing AndAlso complementoXML.Count > 0 Then

@@ -83,14 +83,12 @@ Friend Module Ayudas
     End Function
 
     ''' <summary>
-    ''' Cadena original del XML guardado, con la hoja XSLT que usa el sellado.
+    ''' Nodos de la ruta XPath bajo el elemento; el prefijo c es el namespace del elemento.
     ''' </summary>
-    Friend Function CadenaOriginal(doc As Xml.XmlDocument) As String
-        Dim xslt As New Xml.Xsl.XslCompiledTransform
-        xslt.Load(Xml.XmlReader.Create(GetType(ACE_Util.Certificado).Assembly.GetManifestResourceStream("cadenaoriginal.xslt")))
-        Dim sw As New StringWriter
-        xslt.Transform(doc, Nothing, sw)
-        Return sw.ToString()
+    Friend Function Nodos(el As Xml.XmlElement, sRuta As String) As List(Of Xml.XmlElement)
+        Dim ns As New Xml.XmlNamespaceManager(el.OwnerDocument.NameTable)
+        ns.AddNamespace("c", el.NamespaceURI)
+        Return el.SelectNodes(sRuta, ns).Cast(Of Xml.XmlElement).ToList()
     End Function
 
     ''' <summary>

@@ -14,12 +14,6 @@ Public Class CartaPorteTests
     Private c40 As ACE_CFDIv40.Complementos
     Private sError As String = ""
 
-    Private Shared Function Nodos(el As XmlElement, sRuta As String) As List(Of XmlElement)
-        Dim ns As New XmlNamespaceManager(el.OwnerDocument.NameTable)
-        ns.AddNamespace("c", el.NamespaceURI)
-        Return el.SelectNodes(sRuta, ns).Cast(Of XmlElement).ToList()
-    End Function
-
     ' Lo que la versión 2.0 y la 3 comparten
     Private Function Revisar(sVersion As String, sPedimento As String, sAtributo As String) As XmlElement
         Assert.Single(lista)

@@ -27,7 +27,7 @@ Public Class Cfdi33Tests
         Dim doc = Leer(gsPathApp & "F33-200.xml", ns)
         Dim raiz = doc.DocumentElement
         Assert.Equal("3.3", raiz.GetAttribute("Version"))
-        Assert.True(SelloValido(raiz, CadenaOriginal(doc)))
+        Assert.True(SelloValido(raiz, ACE_Util.CFDI_Sellado.CadenaDe(doc)))
         Assert.Equal(2, doc.SelectNodes("//cfdi:CfdiRelacionado", ns).Count)
         Assert.Equal({"21  47  3807  8003832", "21  70  3807  6003832"},
                      doc.SelectNodes("//cfdi:InformacionAduanera/@NumeroPedimento", ns).Cast(Of XmlNode).Select(Function(n) n.Value))
@@ -64,7 +64,7 @@ Public Class Cfdi33Tests
         Assert.Equal("0", docto.GetAttribute("ImpSaldoInsoluto"))
         Dim ret = CType(doc.SelectSingleNode("/cfdi:Comprobante/cfdi:Complemento/implocal:ImpuestosLocales/implocal:RetencionesLocales", ns), XmlElement)
         Assert.Equal("ISH", ret.GetAttribute("ImpLocRetenido"))
-        Assert.True(SelloValido(doc.DocumentElement, CadenaOriginal(doc)))
+        Assert.True(SelloValido(doc.DocumentElement, ACE_Util.CFDI_Sellado.CadenaDe(doc)))
         pfwIni_Guardar(sIni, "IMP_LOCALES", "Retenciones", "0")
     End Sub
 

@@ -32,9 +32,7 @@ Public Class ComplementosTests
     End Function
 
     Private Shared Function Nodo(el As XmlElement, sRuta As String) As XmlElement
-        Dim ns As New XmlNamespaceManager(el.OwnerDocument.NameTable)
-        ns.AddNamespace("c", el.NamespaceURI)
-        Return CType(el.SelectSingleNode(sRuta, ns), XmlElement)
+        Return Nodos(el, sRuta).FirstOrDefault()
     End Function
 
     <Fact>
