@@ -48,6 +48,8 @@ Public Class ComunTests
         Assert.Equal(New Date(2024, 3, 5), CVFecha("Martes 5 de Marzo del 2024"))
         Assert.Equal(New Date(2024, 3, 5), CVFecha("05/03/2024"))
         Assert.Equal(New Date(2024, 3, 5), CVFecha("05032024"))
+        Assert.Equal(New Date(2024, 3, 5), CVFecha("050324"))
+        Assert.Equal(New Date(1999, 12, 31), CVFecha("31121999"))
         Assert.Equal(New Date(2099, 12, 31), CVFecha("-"))
         Assert.Equal(New Date(2024, 3, 5, 10, 20, 30), CVFechaT("2024-03-05T10:20:30"))
         Assert.Equal(Date.MinValue, CVFechaT(""))
@@ -62,6 +64,19 @@ Public Class ComunTests
         Assert.Equal(-1L, CV_ValBinaryToLong(New String("1"c, 64)))
         Assert.Equal("00000101", CV_ValLongToBinary(5, False, 8))
         Assert.EndsWith("00000000 00000101", CV_ValLongToBinary(5))
+
+        ' A UTC-6, la hora GMT del certificado pierde siempre seis horas, no a veces cinco
+        Dim sTZ = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT+6")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            For i = 1 To 500
+                Assert.Equal(New Date(2024, 3, 5, 4, 20, 30), CVFecha_Certificado("Mar 05 10:20:30 2024 GMT"))
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sTZ)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact>
@@ -82,6 +97,14 @@ Public Class ComunTests
         Assert.Equal(4L, fpEncuentraOper("12+345*6", 7, False))
         Assert.True(fpTieneOpNum("2+3"))
         Assert.False(fpTieneOpNum("abc"))
+        ' El segundo operando empieza tras el signo, un 0 es número y una letra no
+        Assert.True(EvalCondicion("20-10=10"))
+        Assert.True(EvalCondicion("12+30=42"))
+        Assert.Equal(1, EvalCM("IIF(20-10=10,1,2)", lErr))
+        Assert.True(fpTieneOpNum("12+30"))
+        Assert.True(fpTieneOpNum("0+5"))
+        Assert.False(fpTieneOpNum("a+b"))
+        Assert.True(fpTieneOpNum("10-0"))
         Assert.True(fpTieneOpCond("a>=b"))
         Assert.False(fpTieneOpCond("ab"))
     End Sub
@@ -193,7 +216,7 @@ Public Class ComunTests
         Assert.Equal(Not pfw_Vista(), pfw_VersionWXP())
         Assert.False(pfw_VersionW95())
         Assert.False(String.IsNullOrEmpty(pfw_VersionWindows()))
-        Assert.Equal("", pfw_HDD_Local())
+        Assert.Equal("/", pfw_HDD_Local())
         Assert.NotEqual(0L, pfw_HDD_Num("/"))
         Assert.Equal(pfw_HDD_Num("/"), pfw_HDD_Num("C:\"))
         Assert.Equal(New DriveInfo("/").TotalSize / 1024 / 1024 / 1024, pfw_HDD_Tamanyo_GB("/"), 3)
@@ -291,6 +314,15 @@ Public Class ComunTests
         Assert.Equal("hola mundo" & vbLf, sValor)
         Assert.Equal(sValor, File.ReadAllText(sSalida))
         Assert.False(SELBEVIO.modACE_Comun.pfw_PrevInstance())
+        ' Una segunda copia del programa que corre las pruebas, que espera a su padre; Mono la llama mono-sgen
+        Dim sExe = File.ReadAllText("/proc/self/cmdline").Split(Chr(0)).First(Function(s) s.EndsWith(".exe"))
+        Using p = Process.Start("mono", sExe & " --port 1 --parentprocessid " & Process.GetCurrentProcess.Id)
+            Try
+                Assert.True(Esperar(Function() SELBEVIO.modACE_Comun.pfw_PrevInstance()))
+            Finally
+                p.Kill()
+            End Try
+        End Using
         Using frm As New frmUTC_Proceso
             frm.Show()
             Assert.False(SELBEVIO.modACE_Comun.pfw_Proceso(frm, 40, "Procesando"))

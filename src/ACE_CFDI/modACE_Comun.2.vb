@@ -36,7 +36,9 @@ Partial Module modACE_Comun
         dttRet = dttRet.AddSeconds(iSegundo)
         ' This is the whole-hour gap between local time and UTC right now. The current offset is
         ' used even when the stamp falls in another daylight-saving period.
-        Dim iDifHoraGMT As Double = DateDiff(DateInterval.Hour, DateTime.UtcNow, DateTime.Now)
+        ' The clock is read once: two reads a moment apart can lose an hour to the truncation.
+        Dim dttAhora As DateTime = DateTime.Now
+        Dim iDifHoraGMT As Double = DateDiff(DateInterval.Hour, dttAhora.ToUniversalTime(), dttAhora)
         If Mid(sFecha_Certificado, 22, 3) = "GMT" Then
             dttRet = DateAdd(DateInterval.Hour, iDifHoraGMT, dttRet)
         End If
@@ -154,7 +156,7 @@ Partial Module modACE_Comun
             iPosicion = IIf(iPosicion = 7 Or iPosicion = 5 Or iPosicion = 3 Or iPosicion = 1, 1, 2)
             iDia = Mid(sFechaAux, 1, iPosicion)
             iMes = Mid(sFechaAux, iPosicion + 1, 2)
-            sFechaAux = Mid(sFechaAux, iPosicion + 4)
+            sFechaAux = Mid(sFechaAux, iPosicion + 3)
             ' A remainder of one to three digits is added to 2000. Four or more digits use the
             ' first four as the year.
             If Len(sFechaAux) > 0 And Len(sFechaAux) < 4 Then

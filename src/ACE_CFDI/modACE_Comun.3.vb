@@ -281,12 +281,12 @@ Partial Module modACE_Comun
                 If lPos1 = 1 Then lPos1 = 0
                 Operando1 = Trim(Mid(sOper, lPos1 + lLenOp + 1))
 
-                If CBool(CS_SoloNumeros(Operando1)) And Trim(Operando1) <> vbNullString Then
-                    sOper = Mid(sExpressStr, Pos + largo_op + 1)
+                If CS_SoloNumeros(Operando1) <> vbNullString And Trim(Operando1) <> vbNullString Then
+                    sOper = Mid(sExpressStr, Pos + largo_op)
                     subCond1erOp(sOper, 1, lLenOp, lPos1, 10)
                     If lPos1 = 1 Then lPos1 = Len(sOper) + 1
                     Operando2 = Trim(Mid(sOper, 1, lPos1 - 1))
-                    If CBool(CS_SoloNumeros(Operando2)) And Trim(Operando2) <> vbNullString Then
+                    If CS_SoloNumeros(Operando2) <> vbNullString And Trim(Operando2) <> vbNullString Then
                         Exit Function
                     End If
                 End If
@@ -305,12 +305,12 @@ Partial Module modACE_Comun
                 If lPos1 = 1 Then lPos1 = 0
                 Operando1 = Trim(Mid(sOper, lPos1 + lLenOp + 1))
 
-                If CS_SoloNumeros(Operando1) Then
-                    sOper = Mid(sExpressStr, Pos + largo_op + 1)
+                If CS_SoloNumeros(Operando1) <> vbNullString Then
+                    sOper = Mid(sExpressStr, Pos + largo_op)
                     subCond1erOp(sOper, 1, lLenOp, lPos1, 10)
                     If lPos1 = 1 Then lPos1 = Len(sOper) + 1
                     Operando2 = Trim(Mid(sOper, 1, lPos1 - 1))
-                    If CS_SoloNumeros(Operando2) Then
+                    If CS_SoloNumeros(Operando2) <> vbNullString Then
                         Exit Function
                     End If
                 End If

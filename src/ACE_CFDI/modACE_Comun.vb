@@ -244,6 +244,8 @@ Partial Module modACE_Comun
         Dim lpos As Integer
 
         WD = System.Environment.SystemDirectory
+        ' Sin carpeta de sistema (Mono), la raíz de la unidad desde la que corre el programa
+        If WD = "" Then Return IO.Path.GetPathRoot(System.AppDomain.CurrentDomain.BaseDirectory)
         lpos = InStr(WD, "\", CompareMethod.Text)
         RD = Mid(WD, 1, lpos)
 
