@@ -60,7 +60,9 @@ Public Class CartaPorteTests
     <InlineData("3.0")>
     <InlineData("3.1")>
     Public Sub CartaPorte3(sVersion As String)
-        sArchivoIni = Path.GetFullPath("data/cartaporte.ini")
+        ' El primer pedimento viene con el nombre de la versión 3, NumPedimento
+        sArchivoIni = PrepararIni("cartaporte.ini")
+        ACE_CFDI.modACE_Comun.pfwIni_Guardar(sArchivoIni, "Compl_CartaPorte_Mercancias", "Pedimentos_001_001", "TipoDocumento=01||NumPedimento=24  47  3807  4003487")
         If sVersion = "3.0" Then
             Assert.False(pfrCFDI_Complementos_CartaPorte30(lista, BASE, schema, c33, sError))
         Else
@@ -69,6 +71,7 @@ Public Class CartaPorteTests
         Dim el = Revisar(sVersion, "c:DocumentacionAduanera", "NumPedimento")
         Assert.Matches("^CCC[0-9A-F]{5}-[0-9A-F]{4}-4[0-9A-F]{3}-[89AB][0-9A-F]{3}-[0-9A-F]{12}$", el.GetAttribute("IdCCP"))
         Assert.Equal("01", Nodos(el, "c:Mercancias/c:Mercancia/c:DocumentacionAduanera")(0).GetAttribute("TipoDocumento"))
+        Assert.Equal("24  47  3807  4003487", Nodos(el, "c:Mercancias/c:Mercancia/c:DocumentacionAduanera")(0).GetAttribute("NumPedimento"))
         Assert.Equal("12.5", Nodos(el, "c:Mercancias/c:Autotransporte/c:IdentificacionVehicular")(0).GetAttribute("PesoBrutoVehicular"))
     End Sub
 

@@ -44,7 +44,7 @@ Public Class Cfdi33Tests
     Public Sub ReciboDePagoEImpuestosLocales()
         Dim sIni = PrepararIni("factura33.ini")
         For Each sDato In {"ACE|TipoDoc|PA", "CFDI_Pago|CFDI_Pago|1", "CFDI_Pago|Version|1.0", "CFDI_Pago|FechaPago|2026-12-17T12:00:00",
-                           "CFDI_Pago|FormaDePagoP|03", "CFDI_Pago|MonedaP|MXN", "CFDI_Pago|Monto|1533.33",
+                           "CFDI_Pago|FormaDePagoP|03", "CFDI_Pago|MonedaP|MXN", "CFDI_Pago|Monto|1533.33", "CFDI_Pago|TipoCadPago|01",
                            "CFDI_Pago_00|IdDocumento|5FB2822E-396D-4725-8521-CDC4BDD20CCF", "CFDI_Pago_00|MonedaDR|MXN",
                            "CFDI_Pago_00|MetodoDePagoDR|PPD", "CFDI_Pago_00|NumParcialidad|1", "CFDI_Pago_00|ImpSaldoAnt|1533.33",
                            "CFDI_Pago_00|ImpPagado|1533.33", "CFDI_Pago_00|ImpSaldoInsoluto|0",
@@ -59,6 +59,7 @@ Public Class Cfdi33Tests
         Dim doc = Leer(gsPathApp & "F33-200.xml", ns)
         ns.AddNamespace("pago10", "http://www.sat.gob.mx/Pagos")
         ns.AddNamespace("implocal", "http://www.sat.gob.mx/implocal")
+        Assert.Equal("01", doc.SelectSingleNode("/cfdi:Comprobante/cfdi:Complemento/pago10:Pagos/pago10:Pago/@TipoCadPago", ns).Value)
         Dim docto = CType(doc.SelectSingleNode("/cfdi:Comprobante/cfdi:Complemento/pago10:Pagos/pago10:Pago/pago10:DoctoRelacionado", ns), XmlElement)
         Assert.Equal("1533.33", docto.GetAttribute("ImpPagado"))
         Assert.Equal("0", docto.GetAttribute("ImpSaldoInsoluto"))

@@ -26,10 +26,15 @@ Public Class CfdiXmlTests
         ACE_CFDI.modCFD.gsPathApp = CarpetaTemp()
         Dim sArch = CarpetaTemp() & "otro.xml"
         File.WriteAllText(sArch, "<a><b/></a>")
+        sArch = sArch.Replace("/", "\")
+        ' Sin nodo Comprobante avisa, y la fila queda sólo con el archivo y la marca de no leído
         Dim aTabla(13, 0) As String, boRet As Boolean
         Dim titulos = ConMensajes(Sub() boRet = pfrCFDI_DatosXML2(sArch, aTabla, 0))
-        Assert.True(boRet)
+        Assert.False(boRet)
         Assert.Equal({"Cargar datos desde archivos CFDIs"}, titulos)
+        Assert.Null(aTabla(1, 0))
+        Assert.Equal(sArch, aTabla(12, 0))
+        Assert.Equal("0", aTabla(13, 0))
     End Sub
 
 End Class

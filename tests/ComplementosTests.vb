@@ -84,6 +84,8 @@ Public Class ComplementosTests
         Assert.False(Nodo(el, "c:DescInmuebles/c:DescInmueble").HasAttribute("NoInterior"))
         Assert.Equal("2024-03-01", Nodo(el, "c:DatosOperacion").GetAttribute("FechaInstNotarial"))
         Assert.Equal("15", Nodo(el, "c:DatosNotario").GetAttribute("NumNotaria"))
+        Assert.Equal("09", Nodo(el, "c:DatosNotario").GetAttribute("EntidadFederativa"))
+        Assert.Equal("09", Nodo(el, "c:DescInmuebles/c:DescInmueble").GetAttribute("Estado"))
         Assert.Equal("No", Nodo(el, "c:DatosEnajenante").GetAttribute("CoproSocConyugalE"))
         Assert.Equal("Pérez", Nodo(el, "c:DatosEnajenante/c:DatosUnEnajenante").GetAttribute("ApellidoPaterno"))
         Assert.Equal("Si", Nodo(el, "c:DatosAdquiriente").GetAttribute("CoproSocConyugalE"))
@@ -117,12 +119,16 @@ Public Class ComplementosTests
         Assert.False(CType(ent(1), XmlElement).HasAttribute("Ambito"))
     End Sub
 
-    Private Shared Function CampoCE() As String
-        Dim f(52) As String
+    Private Shared Function CampoCE(Optional bDestinatario As Boolean = False) As String
+        Dim f(60) As String
         f(1) = "1.1" : f(2) = "A" : f(3) = "A1" : f(4) = "1" : f(5) = "-" : f(6) = "-" : f(7) = "CIF"
         f(8) = "0" : f(9) = "20.50" : f(10) = "1000.00" : f(11) = "-" : f(12) = "-" : f(13) = "-"
         f(15) = "TAX123" : f(34) = "90210"
         f(41) = "DM_PR" : f(46) = "P001" : f(47) = "84713001" : f(48) = "2.000" : f(49) = "06 PIEZA" : f(50) = "500.00" : f(51) = "1000.00"
+        If bDestinatario Then
+            f(23) = "Importadora del Norte" : f(27) = "Main St" : f(33) = "CA" : f(35) = "USA" : f(39) = "DEST456"
+            f(52) = "DE_PR" : f(57) = "Nissan" : f(58) = "Sentra" : f(59) = "-" : f(60) = "SN123"
+        End If
         Return String.Join("||", f)
     End Function
 
@@ -146,6 +152,18 @@ Public Class ComplementosTests
         Assert.Equal("84713001", merc.GetAttribute("FraccionArancelaria"))
         Assert.Equal("06", merc.GetAttribute("UnidadAduana"))
         Assert.Equal("1000.00", merc.GetAttribute("ValorDolares"))
+        Assert.Null(Nodo(el, "c:Destinatario"))
+
+        sArchivoIni = IniTemp("[Complementos]", "Compl_CE=" & CampoCE(True))
+        Assert.False(CBool(pfrCFDI_Complementos_ComercioExterior(lista, BASE, schema, c33, c40, sError)))
+        Dim dest = Nodo(lista.Last, "c:Destinatario")
+        Assert.Equal("Importadora del Norte", dest.GetAttribute("Nombre"))
+        Assert.Equal("DEST456", dest.GetAttribute("NumRegIdTrib"))
+        Assert.Equal("Main St", Nodo(dest, "c:Domicilio").GetAttribute("Calle"))
+        Dim desc = Nodo(lista.Last, "c:Mercancias/c:Mercancia/c:DescripcionesEspecificas")
+        Assert.Equal("Nissan", desc.GetAttribute("Marca"))
+        Assert.False(desc.HasAttribute("SubModelo"))
+        Assert.Equal("SN123", desc.GetAttribute("NumeroSerie"))
     End Sub
 
     <Fact>

@@ -120,12 +120,19 @@ Namespace ACE_CFDI.CFDI_Complementos
         <XmlAttribute> Public CtaOrdenante As String
         <XmlAttribute> Public RfcEmisorCtaBen As String
         <XmlAttribute> Public CtaBeneficiario As String
-        <XmlAttribute> Public TipoCadPago As Integer
+        <XmlAttribute> Public TipoCadPago As c_TipoCadenaPago
         <XmlIgnore> Public TipoCadPagoSpecified As Boolean
         <XmlAttribute(DataType:="base64Binary")> Public CertPago As Byte()
         <XmlAttribute> Public CadPago As String
         <XmlAttribute(DataType:="base64Binary")> Public SelloPago As Byte()
     End Class
+
+    ''' <summary>
+    ''' Tipo de cadena de pago (catálogo c_TipoCadenaPago del SAT): 01, SPEI.
+    ''' </summary>
+    Public Enum c_TipoCadenaPago
+        <XmlEnum("01")> Item01 = 1
+    End Enum
 
     Public Class PagosPagoDoctoRelacionado
         <XmlAttribute> Public IdDocumento As String

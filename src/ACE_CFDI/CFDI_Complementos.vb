@@ -87,7 +87,7 @@ Namespace ACE_CFDI.CFDI_Complementos
                         Return True
                     End If
                     Dim oDocumento = pfCartaPorte_Llenar(New CartaPorteMercanciasMercanciaDocumentacionAduanera, sDatos)
-                    oDocumento.NumPedimento = CVTextoCfdiDiccionario(sDatos, "Pedimento")
+                    If oDocumento.NumPedimento Is Nothing Then oDocumento.NumPedimento = CVTextoCfdiDiccionario(sDatos, "Pedimento")
                     If oDocumento.TipoDocumento Is Nothing Then oDocumento.TipoDocumento = "01"
                     lstDocumentos.Add(oDocumento)
                 Next

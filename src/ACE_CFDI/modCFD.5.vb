@@ -218,6 +218,10 @@ Partial Module modCFD
         ComercioExteriorDestinatario.Domicilio = listadomicilioscomercioexteriordestinatario.ToArray()
 
         Dim listadestinatarios As List(Of ComercioExteriorDestinatario) = New List(Of ComercioExteriorDestinatario)
+        ' The recipient is attached only when it has a name, a tax id or a street, as the owner above.
+        If Not String.IsNullOrEmpty(ComercioExteriorDestinatario.Nombre) Or Not String.IsNullOrEmpty(ComercioExteriorDestinatario.NumRegIdTrib) Or Not String.IsNullOrEmpty(ComercioExteriorDestinatarioDomicilio.Calle) Then
+            listadestinatarios.Add(ComercioExteriorDestinatario)
+        End If
         complemento.Destinatario = listadestinatarios.ToArray()
 
         'Mercancias
@@ -258,6 +262,7 @@ Partial Module modCFD
                     ComercioExteriorMercanciaDescripcionesEspecificas.NumeroSerie = CVTextoCfdi(oDatos(iPos + 8))
 
                     Dim listacomercioexteriormercanciadescripcionesespecificas As List(Of ComercioExteriorMercanciaDescripcionesEspecificas) = New List(Of ComercioExteriorMercanciaDescripcionesEspecificas)
+                    listacomercioexteriormercanciadescripcionesespecificas.Add(ComercioExteriorMercanciaDescripcionesEspecificas)
                     ComercioExteriorMercancia.DescripcionesEspecificas = listacomercioexteriormercanciadescripcionesespecificas.ToArray()
                 End If
             Next
