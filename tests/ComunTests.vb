@@ -18,6 +18,11 @@ Public Class ComunTests
         Assert.True(pfwIni_GuardarGrupo(sIni, "Complementos", "Json", sLargo, 50))
         Assert.Equal(Mid(sLargo, 51, 50), pfwIni_Leer(sIni, "Complementos", "Json_1"))
         Assert.Equal(sLargo, pfwIni_LeerGrupo(sIni, "Complementos", "Json"))
+        ' Un valor más corto borra los trozos sobrantes, los espacios en las orillas de un trozo quedan
+        ' y el valor por omisión se da una vez
+        Assert.True(pfwIni_GuardarGrupo(sIni, "Complementos", "Json", "a  b  c", 3))
+        Assert.Equal("a  b  c", pfwIni_LeerGrupo(sIni, "Complementos", "Json"))
+        Assert.Equal("-", pfwIni_LeerGrupo(sIni, "Complementos", "Falta", "-"))
     End Sub
 
     <Fact>
@@ -50,6 +55,7 @@ Public Class ComunTests
         Assert.Equal(New Date(2024, 3, 5), CVFecha("05032024"))
         Assert.Equal(New Date(2024, 3, 5), CVFecha("050324"))
         Assert.Equal(New Date(1999, 12, 31), CVFecha("31121999"))
+        Assert.Equal(New Date(2024, 10, 5), CVFecha("5 October 2024"))
         Assert.Equal(New Date(2099, 12, 31), CVFecha("-"))
         Assert.Equal(New Date(2024, 3, 5, 10, 20, 30), CVFechaT("2024-03-05T10:20:30"))
         Assert.Equal(Date.MinValue, CVFechaT(""))
@@ -87,6 +93,10 @@ Public Class ComunTests
         Assert.Equal(21, EvalCM("IIF(1>2,10,20)+1", lErr))
         Assert.Equal(100, EvalCM("50%*200", lErr))
         Assert.Equal(8, EvalCM("5--3", lErr))
+        ' Sumas y restas de izquierda a derecha; un IIF sin comas se evalúa como aritmética
+        Assert.Equal(11, EvalCM("10-2+3", lErr))
+        Assert.Equal(-4, EvalCM("1-2-3", lErr))
+        Assert.Equal(5, Eval_IIF_CM("IIF(5)"))
         Assert.Equal(0, lErr)
         Assert.Equal(10, Eval_IIF_CM("IIF(3>2,5*2,7)"))
         Assert.True(EvalCondicion("1+1=2"))
@@ -105,7 +115,12 @@ Public Class ComunTests
         Assert.True(fpTieneOpNum("0+5"))
         Assert.False(fpTieneOpNum("a+b"))
         Assert.True(fpTieneOpNum("10-0"))
+        Assert.True(fpTieneOpNum("ab+c+12+3"))
         Assert.True(fpTieneOpCond("a>=b"))
+        ' El último operador de "a<=b" es "<=" en 2, no su "=" en 3
+        Dim args As Object() = {"a<=b", 1L, 0L, 0L, CByte(10)}
+        GetType(ACE_CFDI.modCFD).Assembly.GetType("ACE_CFDI.modACE_Comun").GetMethod("subCondLastOp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, args)
+        Assert.Equal({2L, 2L}, {args(3), args(2)})
         Assert.False(fpTieneOpCond("ab"))
     End Sub
 
@@ -123,6 +138,9 @@ Public Class ComunTests
         Assert.Equal("-", pffNum(0, "MILESF2"))
         Assert.Equal("0.00", pffNum(0, "MILESF02"))
         Assert.Equal("1.123457", pffNum(1.1234567, "MILESF6"))
+        Assert.Equal("12.50", pffNum(12.5, "DEC_E2"))
+        Assert.Equal("12", pffNum(12, "DEC_E2"))
+        Assert.Equal("-0.50", pffNum(-0.5, "MILES2"))
         Assert.Equal("16.00 %", pffNum(0.16, "POR"))
         Assert.Equal("16 %", pffNum(0.16, "%2E"))
         Assert.Equal("Exento", pffNum(-1, "%2EE"))
@@ -149,6 +167,7 @@ Public Class ComunTests
         Assert.Equal("Un Millón 00/100 EUR", CS_Cantidad_Letra(1000000, False, "EUR"))
         Assert.Equal("Dos Mil Millones Pesos 00/100 M.N.", CS_Cantidad_Letra(2000000000))
         Assert.Equal("Cero Pesos 00/100 M.N.", CS_Cantidad_Letra(0))
+        Assert.Equal("Un Mil doscientos treinta y cinco Pesos 00/100 M.N.", CS_Cantidad_Letra(1234.996))
         Assert.Equal("", CS_Cantidad_Letra(-5))
     End Sub
 

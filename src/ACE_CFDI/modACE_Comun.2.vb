@@ -113,7 +113,7 @@ Partial Module modACE_Comun
         sFechaAux = Replace(sFechaAux, "SEPTEMBER", "09")
         sFechaAux = Replace(sFechaAux, "SEP", "09")
         sFechaAux = Replace(sFechaAux, "OCTUBRE", "10")
-        sFechaAux = Replace(sFechaAux, "OCTUBER", "10")
+        sFechaAux = Replace(sFechaAux, "OCTOBER", "10")
         sFechaAux = Replace(sFechaAux, "OCT", "10")
         sFechaAux = Replace(sFechaAux, "NOVIEMBRE", "11")
         sFechaAux = Replace(sFechaAux, "NOVEMBER", "11")

@@ -67,7 +67,7 @@ Partial Module modACE_Comun
     End Function
 
     ''' <summary>
-    ''' Evaluates text without parentheses in fixed passes: %, then /, *, + and -. Each pass
+    ''' Evaluates text without parentheses in fixed passes: %, then /, *, and + with -. Each pass
     ''' rewrites "a op b" as its result until that operator is gone, so "2+3*4" becomes "2+12" and
     ''' then 14.
     ''' </summary>
@@ -141,6 +141,9 @@ Partial Module modACE_Comun
         Loop
 
         'Suma
+        ' Each "-" after a number becomes "+-" ("5--3" becomes "5+3"), so that sums and
+        ' subtractions are reduced as one sum of signed terms, in whichever order.
+        vValOpers = Replace(Replace(vValOpers, "--", "+"), "-", "+-")
         Pos = InStrRev(vValOpers, "+", , vbTextCompare)
         Do Until Pos <= 0
             AnteriorOper = fpEncuentraOper(vValOpers, Pos, True)
@@ -291,6 +294,7 @@ Partial Module modACE_Comun
                     End If
                 End If
                 sExpressStr = Mid(sExpressStr, Pos + largo_op)
+                Pos = InStr(1, sExpressStr, "+", vbTextCompare)
             Loop
         End If
 
@@ -315,6 +319,7 @@ Partial Module modACE_Comun
                     End If
                 End If
                 sExpressStr = Mid(sExpressStr, Pos + largo_op)
+                Pos = InStr(1, sExpressStr, "-", vbTextCompare)
             Loop
         End If
 
@@ -332,16 +337,16 @@ Partial Module modACE_Comun
 
         On Error Resume Next
         ' The text is split at its first two commas, so a comma can appear only in the else part.
-        ' With fewer than two commas, the whole text is evaluated as arithmetic.
+        ' With fewer than two commas, the text after "IIF" is evaluated as arithmetic.
         i1Pos = InStr(1, sValStrIIF, ",")
         If i1Pos = 0 Then
-            Eval_IIF_CM = EvalCM(sValStrIIF, 0)
+            Eval_IIF_CM = EvalCM(Mid(sValStrIIF, 4), 0)
             Exit Function
         End If
         Exped1 = Mid(sValStrIIF, 5, i1Pos - 5)
         i2Pos = InStr(i1Pos + 1, sValStrIIF, ",")
         If i2Pos = 0 Then
-            Eval_IIF_CM = EvalCM(sValStrIIF, 0)
+            Eval_IIF_CM = EvalCM(Mid(sValStrIIF, 4), 0)
             Exit Function
         End If
 
@@ -473,6 +478,7 @@ Partial Module modACE_Comun
         iPos = InStr(1, sCondicion1, "(")
         Do Until iPos <= 0
             iPos = InStrRev(sCondicion1, "(", , vbTextCompare)
+            lPos = iPos
             DifPos = InStr(iPos, sCondicion1, ")", vbTextCompare)
             If DifPos = 0 Then
                 DifPos = Len(sCondicion1)
@@ -502,6 +508,7 @@ Partial Module modACE_Comun
                         sCondicionF = "True"
                     End If
                     sCondicion2 = Mid(sCondicion1, iPos - iLenCond2, DifPos - (iPos - iLenCond2) + 1)
+                    lPos = iPos - iLenCond2
                 Else
                     If InStr(1, sCondicion2, "True", vbTextCompare) > 0 Then
                         sCondicionF = "True"
@@ -552,8 +559,8 @@ Partial Module modACE_Comun
                 End If
             End If
             ' The group text, together with any NOT before it, is replaced by "True" or "False",
-            ' first occurrence only.
-            sCondicion1 = Replace(sCondicion1, sCondicion2, sCondicionF, , 1, vbTextCompare)
+            ' where that group stands (lPos), not where an identical text comes first.
+            sCondicion1 = Left(sCondicion1, lPos - 1) & Replace(sCondicion1, sCondicion2, sCondicionF, lPos, 1, vbTextCompare)
             iPos = InStr(1, sCondicion1, "(")
         Loop
         ' With no parentheses left, comparisons are reduced from the left until fpTieneOpCond

@@ -44,7 +44,7 @@ Partial Module modACE_Comun
                 ElseIf bCond1 = True Then
 
                     If sCond2 = "True" Or sCond2 = "False" Then
-                        EvalSoloCond = EvalCM(sCond1, 0) <= sCond2 = "True"
+                        EvalSoloCond = EvalCM(sCond1, 0) <= (sCond2 = "True")
                     Else
                         EvalSoloCond = EvalCM(sCond1, 0) <= sCond2
                     End If
@@ -88,7 +88,7 @@ Partial Module modACE_Comun
                 ElseIf bCond1 = True Then
 
                     If sCond2 = "True" Or sCond2 = "False" Then
-                        EvalSoloCond = EvalCM(sCond1, 0) >= sCond2 = "True"
+                        EvalSoloCond = EvalCM(sCond1, 0) >= (sCond2 = "True")
                     Else
                         EvalSoloCond = EvalCM(sCond1, 0) >= sCond2
                     End If
@@ -130,7 +130,7 @@ Partial Module modACE_Comun
                 ElseIf bCond1 = True Then
 
                     If sCond2 = "True" Or sCond2 = "False" Then
-                        EvalSoloCond = EvalCM(sCond1, 0) > sCond2 = "True"
+                        EvalSoloCond = EvalCM(sCond1, 0) > (sCond2 = "True")
                     Else
                         EvalSoloCond = EvalCM(sCond1, 0) > sCond2
                     End If
@@ -172,7 +172,7 @@ Partial Module modACE_Comun
                 ElseIf bCond1 = True Then
 
                     If sCond2 = "True" Or sCond2 = "False" Then
-                        EvalSoloCond = EvalCM(sCond1, 0) < sCond2 = "True"
+                        EvalSoloCond = EvalCM(sCond1, 0) < (sCond2 = "True")
                     Else
                         EvalSoloCond = EvalCM(sCond1, 0) < sCond2
                     End If
@@ -202,7 +202,7 @@ Partial Module modACE_Comun
                 End If
 
             ' AND and OR follow the same branching as the ordering operators. Numeric operands are
-            ' converted to Long before combining.
+            ' converted to Long before combining, and any nonzero value counts as true.
             Case Is = "AND"
 
                 Dim bCond1 As Boolean, bCond2 As Boolean
@@ -211,7 +211,7 @@ Partial Module modACE_Comun
 
                 If bCond1 = True And bCond2 = True Then
 
-                    EvalSoloCond = (CLng(EvalCM(sCond1, 0)) And CLng(EvalCM(sCond2, 0))) = True
+                    EvalSoloCond = (CLng(EvalCM(sCond1, 0)) <> 0) And (CLng(EvalCM(sCond2, 0)) <> 0)
                 ElseIf bCond1 = True Then
                     If sCond2 = "True" Or sCond2 = "False" Then
                         EvalSoloCond = (CLng(EvalCM(sCond1, 0))) And (sCond2 = "True")
@@ -247,7 +247,7 @@ Partial Module modACE_Comun
 
                 If bCond1 = True And bCond2 = True Then
 
-                    EvalSoloCond = (CLng(EvalCM(sCond1, 0)) Or CLng(EvalCM(sCond2, 0))) = True
+                    EvalSoloCond = (CLng(EvalCM(sCond1, 0)) Or CLng(EvalCM(sCond2, 0))) <> 0
 
                 ElseIf bCond1 = True Then
 

@@ -57,21 +57,21 @@ Partial Module modACE_Comun
             lLenCond = 2
         End If
 
-        ' Single-character signs are checked after the two-character ones. Any of them found later
-        ' in the text replaces the earlier result with length 1.
+        ' Single-character signs are checked after the two-character ones. Any of them found past
+        ' the end of the earlier result replaces it with length 1; the "=" of "<=" does not.
         lInicioCondAux = InStrRev(sCond, "=", , vbTextCompare)
         lLenCondAux = InStrRev(sCond, "<", , vbTextCompare)
         lCond3 = InStrRev(sCond, ">", , vbTextCompare)
 
-        If lInicioCondAux > lInicioCond Then
+        If lInicioCondAux > lInicioCond + Math.Max(lLenCond - 1, 0) Then
             lInicioCond = lInicioCondAux
             lLenCond = 1
         End If
-        If lLenCondAux > lInicioCond Then
+        If lLenCondAux > lInicioCond + Math.Max(lLenCond - 1, 0) Then
             lInicioCond = lLenCondAux
             lLenCond = 1
         End If
-        If lCond3 > lInicioCond Then
+        If lCond3 > lInicioCond + Math.Max(lLenCond - 1, 0) Then
             lInicioCond = lCond3
             lLenCond = 1
         End If
@@ -86,7 +86,7 @@ Partial Module modACE_Comun
             End If
 
             ' Two-character pairs come before the single "+" and "-". After that, whichever
-            ' position is later decides.
+            ' position is later decides, past the end of a pair found.
             lInicioCondAux = InStrRev(sCond, "+-", , vbTextCompare)
             lLenCondAux = InStrRev(sCond, "-+", , vbTextCompare)
             lCond3 = InStrRev(sCond, "+", , vbTextCompare)
@@ -99,14 +99,14 @@ Partial Module modACE_Comun
                 lInicioCond = lLenCondAux
                 lLenCond = 2
             End If
-            If lCond3 > lInicioCond Then
+            If lCond3 > lInicioCond + Math.Max(lLenCond - 1, 0) Then
                 lInicioCond = lCond3
                 lLenCond = 1
             End If
 
             lInicioCondAux = InStrRev(sCond, "-", , vbTextCompare)
 
-            If lInicioCondAux > lInicioCond Then
+            If lInicioCondAux > lInicioCond + Math.Max(lLenCond - 1, 0) Then
                 lInicioCond = lInicioCondAux
                 lLenCond = 1
             End If
@@ -264,8 +264,7 @@ Partial Module modACE_Comun
         '*
         Select Case UCase(sFechaTipo)
 
-            ' The match ignores case, but the suffix tests further down compare exact text. A
-            ' lowercase code therefore gets the date without the time part.
+            ' The match ignores case, and so do the suffix tests further down.
             Case "FL", "FL-HM"
 
                 ' With Sunday as the first day, 1 is Sunday and 7 is Saturday, so Case Else covers
@@ -306,7 +305,7 @@ Partial Module modACE_Comun
                     End If
                 End If
 
-                If sFechaTipo = "FL-HM" Then
+                If UCase(sFechaTipo) = "FL-HM" Then
                     sDia = sDia & " " & Format(fFecha, "HH:mm")
                 End If
 
@@ -322,14 +321,14 @@ Partial Module modACE_Comun
                     End If
                 End If
 
-                If sFechaTipo = "FSL-HM" Or sFechaTipo = "FSLH" Then
+                If UCase(sFechaTipo) = "FSL-HM" Or UCase(sFechaTipo) = "FSLH" Then
 
                     sDia = sDia & " " & Format(fFecha, "HH:mm")
 
-                ElseIf sFechaTipo = "FSL-HMC" Or sFechaTipo = "FSLHC" Then
+                ElseIf UCase(sFechaTipo) = "FSL-HMC" Or UCase(sFechaTipo) = "FSLHC" Then
                     sDia = sDia & " " & Format(fFecha, "HH:mm:ss")
 
-                ElseIf sFechaTipo = "FSL-HL" Or sFechaTipo = "FSLHL" Then
+                ElseIf UCase(sFechaTipo) = "FSL-HL" Or UCase(sFechaTipo) = "FSLHL" Then
                     ' "t" gives the first character of the current culture's AM/PM designator,
                     ' followed by a literal "m". Under en-US, 3:05:09 in the afternoon gives
                     ' "3:05:09 Pm".
@@ -372,7 +371,7 @@ Partial Module modACE_Comun
                     sDia = sDia & " " & Format(fFecha, "yyyy")
                 End If
 
-                If sFechaTipo = "FCHC" Then
+                If UCase(sFechaTipo) = "FCHC" Then
                     sDia = sDia & " " & Format(fFecha, "HH:mm:ss")
                 End If
 
@@ -397,7 +396,7 @@ Partial Module modACE_Comun
                 sDia = Format(fFecha, "MM/dd")
 
                 If boIncAnyo Then
-                    sDia = sDia & " " & Format(fFecha, "/yyyy")
+                    sDia = sDia & Format(fFecha, "/yyyy")
                 End If
 
             Case "FC/"
@@ -405,7 +404,7 @@ Partial Module modACE_Comun
                 sDia = Format(fFecha, "dd/MM")
 
                 If boIncAnyo Then
-                    sDia = sDia & " " & Format(fFecha, "/yy")
+                    sDia = sDia & Format(fFecha, "/yy")
                 End If
 
             Case "DIA"

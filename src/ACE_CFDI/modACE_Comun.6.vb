@@ -254,7 +254,7 @@ Partial Module modACE_Comun
                 End If
                 Return sNumFrm
             Case "DEC_E2"
-                If Math.Round(dNumAct * 100, 0) = Fix(dNumAct * 100) Then
+                If Math.Round(dNumAct, 2) = Fix(dNumAct) Then
                     sNumFrm = Format(dNumAct, "0")
                 Else
                     sNumFrm = Format(dNumAct, "0.00")
@@ -263,7 +263,7 @@ Partial Module modACE_Comun
 
             Case "MILES2"
                 '2 decimales con separadores de mil
-                sNumFrm = Format$(Fix(dNumAct), "#,##0")
+                sNumFrm = IIf(dNumAct < 0, "-", "") & Format$(Fix(Math.Abs(dNumAct)), "#,##0")
                 ' With no decimal point lI is 0. Mid then raises an error that is skipped, sNum
                 ' stays empty, and ".00" is appended.
                 lI = InStr(dNumAct.ToString, ".", vbTextCompare)
@@ -346,7 +346,7 @@ Partial Module modACE_Comun
                     sNumFrm = "-"
                     Return sNumFrm
                 Else
-                    sNumFrm = Format$(Math.Abs(dNumAct), "#,##0.00#####")
+                    sNumFrm = Format$(Math.Abs(dNumAct), "#,##0.00###")
                     If dNumAct < 0 Then
                         sNumFrm = Chr(40) & " " & sNumFrm & " " & Chr(41)
                         Return sNumFrm
@@ -372,7 +372,7 @@ Partial Module modACE_Comun
                     sNumFrm = "-"
                     Return sNumFrm
                 Else
-                    sNumFrm = Format$(Math.Abs(dNumAct), "#,##0.00######")
+                    sNumFrm = Format$(Math.Abs(dNumAct), "#,##0.00#####")
                     If dNumAct < 0 Then
                         sNumFrm = Chr(40) & " " & sNumFrm & " " & Chr(41)
                         Return sNumFrm
@@ -390,7 +390,6 @@ Partial Module modACE_Comun
 
                     Return sNumFrm
                 Else
-                    ' Uses the same pattern as MILESF7.
                     sNumFrm = Format$(Math.Abs(dNumAct), "#,##0.00######")
                     If dNumAct < 0 Then
                         sNumFrm = Chr(40) & " " & sNumFrm & " " & Chr(41)

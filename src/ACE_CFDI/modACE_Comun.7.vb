@@ -120,8 +120,8 @@ Partial Module modACE_Comun
         Else
             Numero = Numero & IIf(boDolares, " USD", " M.N.")
         End If
-        'Sacar Valor Entero
-        Cifra = Int(CantNum)
+        'Sacar Valor Entero, del mismo redondeo que los centavos
+        Cifra = Int(CDbl(Format(CantNum, "0.00")))
         'Verificar si es > 999mil Millones
         If Cifra >= 1000000000000.0# Or CantNum < 0 Then
             Return ""

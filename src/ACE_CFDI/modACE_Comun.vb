@@ -90,12 +90,20 @@ Partial Module modACE_Comun
                 sClave = sProfKey & "_" & Format(lDesde, "0")
             End If
 
-            WritePrivateProfileString(sProfGrupo, sClave, sValorTmp, sNomArchInicio)
+            ' Entre comillas, para que la lectura no quite los espacios de las orillas del trozo
+            WritePrivateProfileString(sProfGrupo, sClave, """" & sValorTmp & """", sNomArchInicio)
             sDatoTmp = pfwIni_Leer(sNomArchInicio, sProfGrupo, sClave)
             lSeq = lSeq + sDatoTmp.Length
             lDesde = lDesde + 1
 
             If (lDesde > 100) Then Exit Do
+        Loop
+
+        '       Se borran los trozos que sobren de un valor anterior más largo
+        If lDesde = 0 Then WritePrivateProfileString(sProfGrupo, sProfKey, "", sNomArchInicio) : lDesde = 1
+        Do While pfwIni_Leer(sNomArchInicio, sProfGrupo, sProfKey & "_" & Format(lDesde, "0")) <> ""
+            WritePrivateProfileString(sProfGrupo, sProfKey & "_" & Format(lDesde, "0"), Nothing, sNomArchInicio)
+            lDesde = lDesde + 1
         Loop
 
         If boVeifDatos = True Then
@@ -127,7 +135,7 @@ Partial Module modACE_Comun
 
         Do
             sClave = sCampo & "_" & Format(lIndex, "0")
-            sDato = pfwIni_Leer(sNomArchInicio, sGrupo, sClave, sDefaultValue)
+            sDato = pfwIni_Leer(sNomArchInicio, sGrupo, sClave)
 
             If sDato = "" Then
                 If lIndex > 0 Then Exit Do
@@ -136,7 +144,7 @@ Partial Module modACE_Comun
             End If
 
             lIndex = lIndex + 1
-            If lIndex > 20 Then Exit Do
+            If lIndex > 100 Then Exit Do
         Loop
 
     End Function
@@ -214,6 +222,8 @@ Partial Module modACE_Comun
                                 winVerStr = "Windows 7"
                             Case 2
                                 winVerStr = "Windows 8"
+                            Case 3
+                                winVerStr = "Windows 8.1"
                         End Select
                     Case Else
                         winVerStr = "Unknown"
