@@ -16,6 +16,7 @@ Namespace ACE_CFDI33
             ImpuestosLocales = 1 << 1
             PorCuentadeTerceros = 1 << 2
             InstEducativas = 1 << 3
+            Donatarias = 1 << 8
             Pagos = 1 << 4
             ComercioExterior = 1 << 5
             ParcialesConstruccion = 1 << 6

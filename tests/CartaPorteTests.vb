@@ -34,6 +34,7 @@ Public Class CartaPorteTests
         Assert.Empty(Nodos(merc(1), sPedimento))
         Assert.Equal("DE000002", Nodos(merc(0), "c:CantidadTransporta")(0).GetAttribute("IDDestino"))
         Assert.Equal("MXN", merc(1).GetAttribute("Moneda"))
+        Assert.Equal("1000", Nodos(merc(0), "c:DetalleMercancia")(0).GetAttribute("PesoNeto"))
         Assert.Equal("ABC1234", Nodos(el, "c:Mercancias/c:Autotransporte/c:Remolques/c:Remolque")(0).GetAttribute("Placa"))
         Assert.Equal("500.00", Nodos(el, "c:Mercancias/c:Autotransporte/c:Seguros")(0).GetAttribute("PrimaSeguro"))
         Dim fig = Nodos(el, "c:FiguraTransporte/c:TiposFigura")

@@ -84,6 +84,18 @@ Public Class Cfdi33Tests
         Assert.False(File.Exists(gsPathApp & "F33-200.xml"))
     End Sub
 
+    <Fact>
+    Public Sub DonatariasPrendeSuBandera()
+        PrepararIni("factura33.ini")
+        pfwIni_Guardar(sArchivoIni, "Complementos", "Compl_Donat", "Compl_Donat||1.1||123||2024-01-15||Leyenda")
+        Dim oCom As ACE_CFDI33.ACE_CFDIv33.Complementos
+        Dim args() As Object = {New ACE_CFDI33.Comprobante, New ACE_Util.Certificado, oCom, New List(Of XmlElement), "", New frmUTC_Proceso, ""}
+        Assert.True(CBool(Privada("pfrCFDIv33_Comprobante", args)), CStr(args(6)))
+        Assert.Equal("donat:Donatarias", CType(args(3), List(Of XmlElement)).Single().Name)
+        Assert.Equal(ACE_CFDI33.ACE_CFDIv33.Complementos.Donatarias, CType(args(2), ACE_CFDI33.ACE_CFDIv33.Complementos) And
+                     (ACE_CFDI33.ACE_CFDIv33.Complementos.Donatarias Or ACE_CFDI33.ACE_CFDIv33.Complementos.ImpuestosLocales))
+    End Sub
+
     <Theory>
     <InlineData("I")>
     <InlineData("R")>

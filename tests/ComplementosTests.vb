@@ -188,6 +188,8 @@ Public Class ComplementosTests
         sArchivoIni = IniTemp("[Nomina_12]", "Mov=0", "[Complementos]", "Compl_CE=||1.0||A")
         Assert.False(CBool(pfrCFDI_Complementos_Nomina12(lista, BASE, schema, c33, c40, sError)))
         Assert.False(CBool(pfrCFDI_Complementos_ComercioExterior(lista, BASE, schema, c33, c40, sError)))
+        sArchivoIni = IniTemp("[Complementos]", "Compl_CE=")
+        Assert.False(CBool(pfrCFDI_Complementos_ComercioExterior(lista, BASE, schema, c33, c40, sError)))
         Assert.Empty(lista)
         Assert.Equal(ACE_CFDIv33.Complementos.Ninguno, c33)
         Assert.Equal(BASE, schema)

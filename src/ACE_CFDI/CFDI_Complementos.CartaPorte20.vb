@@ -12,6 +12,7 @@ Namespace ACE_CFDI.CFDI_Complementos.CartaPorte20
         <XmlAttribute> Public Version As String
         <XmlAttribute> Public TranspInternac As String
         <XmlAttribute> Public EntradaSalidaMerc As String
+        <XmlIgnore> Public EntradaSalidaMercSpecified As Boolean
         <XmlAttribute> Public PaisOrigenDestino As String
         <XmlIgnore> Public PaisOrigenDestinoSpecified As Boolean
         <XmlAttribute> Public ViaEntradaSalida As String

@@ -115,8 +115,8 @@ Namespace ACE_CFDI.CFDI_Complementos
 
                 Dim iDetalle As Integer = CVGrupoCantidad(sArchivoIni, "Compl_CartaPorte_Mercancias", "DetalleMercancia_" & sMercancia)
                 If iDetalle > 0 Then
-                    If pfCartaPorte_Mercancias_DetalleMercancia(sArchivoIni, K, iDetalle, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
-                        sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-{1}) de la Carta de Porte", K, iDetalle)
+                    If pfCartaPorte_Mercancias_DetalleMercancia(sArchivoIni, K, 1, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
+                        sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-{1}) de la Carta de Porte", K, 1)
                         Return True
                     End If
                     oMercancia.DetalleMercancia = pfCartaPorte_Llenar(New CartaPorteMercanciasMercanciaDetalleMercancia, sDatos)
@@ -228,7 +228,11 @@ Namespace ACE_CFDI.CFDI_Complementos
                 cp.FiguraTransporte = New CartaPorteTiposFigura(iCantidad - 1) {}
                 For i As Integer = 1 To iCantidad
                     Dim oFigura As New CartaPorteTiposFigura
-                    If Not pfCartaPorte_FiguraTransporte(sArchivoIni, i, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then pfCartaPorte_Llenar(oFigura, sDatos)
+                    If pfCartaPorte_FiguraTransporte(sArchivoIni, i, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
+                        sError = String.Format("Error al cargar la Figura de Transporte ({0}) de la Carta de Porte", i)
+                        Return True
+                    End If
+                    pfCartaPorte_Llenar(oFigura, sDatos)
                     Dim lstPartes As New List(Of CartaPorteTiposFiguraPartesTransporte)
                     For j As Integer = 1 To CVGrupoCantidad(sArchivoIni, "Compl_CartaPorte_FiguraTransporte", "PartesTransporte_" & Format(i, "000"))
                         If Not pfCartaPorte_FiguraTransporte_ParteTransporte(sArchivoIni, i, j, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then

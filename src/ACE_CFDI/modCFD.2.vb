@@ -273,7 +273,7 @@ Partial Module modCFD
 						Dim nominaPercepcionesJubilacionPensionRetiro As New NominaPercepcionesJubilacionPensionRetiro
 						If sRegistro(0) <> "" And sRegistro(0) <> "-" And sRegistro(0) <> "0.00" Then nominaPercepcionesJubilacionPensionRetiro.TotalUnaExhibicion = CDec(sRegistro(0)) Else nominaPercepcionesJubilacionPensionRetiro.TotalUnaExhibicion = CDec(0)
 						If sRegistro(1) <> "" And sRegistro(1) <> "-" And sRegistro(1) <> "0.00" Then nominaPercepcionesJubilacionPensionRetiro.TotalParcialidad = CDec(sRegistro(1)) Else nominaPercepcionesJubilacionPensionRetiro.TotalParcialidad = CDec(0)
-						If sRegistro(1) <> "" And sRegistro(1) <> "-" And sRegistro(1) <> "0.00" Then nominaPercepcionesJubilacionPensionRetiro.MontoDiario = CDec(sRegistro(2)) Else nominaPercepcionesJubilacionPensionRetiro.MontoDiario = CDec(0)
+						If sRegistro(2) <> "" And sRegistro(2) <> "-" And sRegistro(2) <> "0.00" Then nominaPercepcionesJubilacionPensionRetiro.MontoDiario = CDec(sRegistro(2)) Else nominaPercepcionesJubilacionPensionRetiro.MontoDiario = CDec(0)
 						nominaPercepcionesJubilacionPensionRetiro.IngresoAcumulable = CDec(sRegistro(3))
 						nominaPercepcionesJubilacionPensionRetiro.IngresoNoAcumulable = CDec(sRegistro(4))
 						nominaPercepciones.JubilacionPensionRetiro = nominaPercepcionesJubilacionPensionRetiro

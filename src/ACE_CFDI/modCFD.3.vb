@@ -60,7 +60,7 @@ Partial Module modCFD
             ' True. Passing bExiste therefore leaves out any field the settings do not contain,
             ' instead of writing an empty value.
             .EntradaSalidaMerc = CVTextoCfdiDiccionario(sDatos, "EntradaSalidaMerc", bExiste)
-            .ViaEntradaSalidaSpecified = bExiste
+            .EntradaSalidaMercSpecified = bExiste
             .PaisOrigenDestino = CVTextoCfdiDiccionario(sDatos, "PaisOrigenDestino", bExiste)
             .PaisOrigenDestinoSpecified = bExiste
             .ViaEntradaSalida = CVTextoCfdiDiccionario(sDatos, "ViaEntradaSalida", bExiste)
@@ -297,11 +297,11 @@ Partial Module modCFD
                         iCantidad = CVGrupoCantidad(sArchivoIni, "Compl_CartaPorte_Mercancias", "DetalleMercancia_" & Format(K, "000"))
                         If iCantidad > 0 Then
                             ' The loop runs exactly once, so each goods entry gets at most one
-                            ' detail element, however large the group count is, which fits the
-                            ' single DetalleMercancia property it fills.
+                            ' detail element, the first, however large the group count is, which
+                            ' fits the single DetalleMercancia property it fills.
                             For Q As Integer = 1 To 1
-                                If pfCartaPorte_Mercancias_DetalleMercancia(sArchivoIni, K, iCantidad, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
-                                    sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-{1}) de la Carta de Porte", K, iCantidad)
+                                If pfCartaPorte_Mercancias_DetalleMercancia(sArchivoIni, K, Q, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
+                                    sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-{1}) de la Carta de Porte", K, Q)
                                     Return True
                                 End If
 
@@ -635,8 +635,8 @@ Partial Module modCFD
                 For iCantidadFiguras As Integer = 1 To iCantidadGrupo
                     Dim cpFiguraTransporte As New CartaPorte20.CartaPorteTiposFigura
 
-                    ' A failing figure loader does not abort here. The figure is still added, with
-                    ' its fields left unassigned, and its parts and address are still looked up.
+                    ' A failing figure loader aborts, as the other loaders do, instead of adding a
+                    ' figure with its fields left unassigned.
                     If Not pfCartaPorte_FiguraTransporte(sArchivoIni, iCantidadFiguras, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
                         cpFiguraTransporte.TipoFigura = CVTextoCfdiDiccionario(sDatos, "TipoFigura")
                         cpFiguraTransporte.RFCFigura = CVTextoCfdiDiccionario(sDatos, "RFCFigura")
@@ -645,7 +645,9 @@ Partial Module modCFD
                         cpFiguraTransporte.NumRegIdTribFigura = CVTextoCfdiDiccionario(sDatos, "NumRegIdTribFigura")
                         cpFiguraTransporte.ResidenciaFiscalFigura = CVTextoCfdiDiccionario(sDatos, "ResidenciaFiscalFigura", bExiste)
                         cpFiguraTransporte.ResidenciaFiscalFiguraSpecified = bExiste
-
+                    Else
+                        sError = String.Format("Error al cargar la Figura de Transporte ({0}) de la Carta de Porte", iCantidadFiguras)
+                        Return True
                     End If
 
 

@@ -45,7 +45,7 @@ Partial Module modCFD
         Dim oDatos() As String = Split(Linea, "||", -1, CompareMethod.Text)
 
         'Comprobar la versión
-        If oDatos(1) <> "1.1" Then
+        If UBound(oDatos) < 1 OrElse oDatos(1) <> "1.1" Then
             ' A version other than 1.1 returns before anything is added to the complement list or
             ' the flags.
             pfrCFDI_Complementos_ComercioExterior = False

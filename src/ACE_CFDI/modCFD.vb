@@ -1326,7 +1326,7 @@ Partial Module modCFD
 
                     fProceso.ActualizarProgreso(39, "Cargando datos del complemento Donatarias")
 
-                    complementosCFDI = complementosCFDI Or ACE_CFDIv33.Complementos.ImpuestosLocales
+                    complementosCFDI = complementosCFDI Or ACE_CFDIv33.Complementos.Donatarias
                     ' The whole Donatarias record is read from the same key that set the flag.
                     vlsTmp = pfwIni_Leer(sArchivoIni, "Complementos", "Compl_Donat", "")
 
@@ -1358,7 +1358,7 @@ Partial Module modCFD
                     cfdDonatarias.fechaAutorizacion = CVFechaAMD(vls_CFD_Donatarias(3))
                     cfdDonatarias.leyenda = vls_CFD_Donatarias(4)
 
-                    complementosCFDI = complementosCFDI Or ACE_CFDIv33.Complementos.ImpuestosLocales
+                    complementosCFDI = complementosCFDI Or ACE_CFDIv33.Complementos.Donatarias
 
                     Dim complementoConcepto1 As XmlElement
                     complementoConcepto1 = CFDI_CreaComplemento(ACE_CFDIv33.CFDI_Complementos.Donatarias,
