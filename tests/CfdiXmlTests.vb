@@ -27,14 +27,13 @@ Public Class CfdiXmlTests
         Dim sArch = CarpetaTemp() & "otro.xml"
         File.WriteAllText(sArch, "<a><b/></a>")
         sArch = sArch.Replace("/", "\")
-        ' Sin nodo Comprobante avisa, y la fila queda sólo con el archivo y la marca de no leído
+        ' Sin nodo Comprobante avisa, falla y la fila queda vacía
         Dim aTabla(13, 0) As String, boRet As Boolean
         Dim titulos = ConMensajes(Sub() boRet = pfrCFDI_DatosXML2(sArch, aTabla, 0))
-        Assert.False(boRet)
+        Assert.True(boRet)
         Assert.Equal({"Cargar datos desde archivos CFDIs"}, titulos)
         Assert.Null(aTabla(1, 0))
-        Assert.Equal(sArch, aTabla(12, 0))
-        Assert.Equal("0", aTabla(13, 0))
+        Assert.Null(aTabla(12, 0))
     End Sub
 
 End Class

@@ -332,6 +332,9 @@ Public Class ComunTests
         SELBEVIO.modACE_Comun.pfw_Proceso("/bin/echo", "hola mundo", sValor, sSalida)
         Assert.Equal("hola mundo" & vbLf, sValor)
         Assert.Equal(sValor, File.ReadAllText(sSalida))
+        ' Más salida de la que cabe en el tubo no detiene al programa ni a quien lo espera
+        Assert.True(Task.Run(Sub() SELBEVIO.modACE_Comun.pfw_Proceso("/usr/bin/seq", "1 30000", sValor)).Wait(30000))
+        Assert.EndsWith(vbLf & "30000" & vbLf, sValor)
         Assert.False(SELBEVIO.modACE_Comun.pfw_PrevInstance())
         ' Una segunda copia del programa que corre las pruebas, que espera a su padre; Mono la llama mono-sgen
         Dim sExe = File.ReadAllText("/proc/self/cmdline").Split(Chr(0)).First(Function(s) s.EndsWith(".exe"))

@@ -37,7 +37,7 @@ Public Class PdfTests
         Assert.False(SELBEVIO.modPDF.pfPDF_Imprimir(sPdf, Amortizacion("32"), sError), sError)
         s = Texto(sPdf)
         Assert.Contains("Importe de la estimación 1,000.00 16 % I.V.A. 160.00", s)
-        Assert.Contains("DEDUCCIONES Amortización de anticipo 160.00 IVA DE AMORTIZACION 32.00 TOTAL AMORTIZACION 192.00", s)
+        Assert.Contains("DEDUCCIONES Amortización de anticipo 200.00 IVA DE AMORTIZACION 32.00 TOTAL AMORTIZACION 232.00", s)
     End Sub
 
     <Fact>

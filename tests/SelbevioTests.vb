@@ -103,7 +103,7 @@ Public Class SelbevioTests
         Try
             File.WriteAllText(sDir & "factura.xml", "<a/>")
             Assert.Equal(sDir & "xdg-open", pfw_Archivo_Exe(sDir & "factura.xml"))
-            Assert.Equal("\EXPLORER.EXE", pfw_Archivo_Exe(sDir & "no_existe.xml"))
+            Assert.Equal("\notepad.exe", pfw_Archivo_Exe(sDir & "no_existe.xml"))
             Assert.False(pfw_Archivo_Abrir(sDir & "factura.xml"))
             Assert.True(Esperar(Function() File.Exists(sDir & "abiertos.txt")))
 
@@ -162,6 +162,7 @@ Public Class SelbevioTests
         Dim titulos = ConMensajes(Sub() boRet = pfXML_DarFormato(sArch, False, True, False))
         Assert.True(boRet)
         Assert.Equal({"Formato archivo XML"}, titulos)
+        Assert.Equal("<a><b>sin cerrar</a>", File.ReadAllText(sArch))
     End Sub
 
 End Class

@@ -170,7 +170,7 @@ NotificaError:
             ' e.g. "C:\"; relative paths have an empty root and fail.
             If Not sPath.StartsWith("\\") Then
                 Dim sRoot = IO.Path.GetPathRoot(sPath)
-                If sPath = "" OrElse Not IO.Directory.GetLogicalDrives().Contains(sRoot) Then Return False
+                If sPath = "" OrElse Not IO.Directory.GetLogicalDrives().Contains(sRoot, StringComparer.OrdinalIgnoreCase) Then Return False
             End If
         Catch
             Return False
@@ -187,10 +187,13 @@ NotificaError:
     End Function
 
     Public Sub pfw_CorreoACE(sAsunto As String, sMensaje As String, boHTML As Boolean, sAdjuntos As String)
+        ' Declared outside Try so that Finally frees them, and with them the attached files
+        Dim mailMessage As MailMessage = Nothing
+        Dim smtp As SmtpClient = Nothing
         Try
             If boMostrarProceso = True Then pfaProceso("Enviando correo electrónico a Despacho Fiscal Ejemplo", "Cargando datos del correo.", 0, True)
 
-            Dim mailMessage As MailMessage = New MailMessage()
+            mailMessage = New MailMessage()
             mailMessage.From = New MailAddress("avisos@despachofiscal.example")
             mailMessage.To.Add("soporte@despachofiscal.example")
             mailMessage.Subject = sAsunto
@@ -209,7 +212,7 @@ NotificaError:
             End If
 
             If boMostrarProceso = True Then pfaProceso("Enviando correo electrónico a Despacho Fiscal Ejemplo", "Cargando datos del correo.", 0, True)
-            Dim smtp As SmtpClient = New SmtpClient()
+            smtp = New SmtpClient()
             smtp.UseDefaultCredentials = False
             smtp.Credentials = New System.Net.NetworkCredential("avisos@despachofiscal.example", "<SMTP_PASSWORD>")
             ' Port 587 with EnableSsl upgrades the connection through STARTTLS. Servidor and Puerto
@@ -227,8 +230,12 @@ NotificaError:
             gsTexto = "Progreso||Descargar"
             pfaProcesoCerrar()
         Catch ex As Exception
-            ' Send errors are only shown to the user; the caller is not told.
+            ' Send errors are only shown to the user; the caller is not told. The progress form closes.
+            If boMostrarProceso = True Then pfaProcesoCerrar()
             MsgBox("Error al enviar el correo electrónico" & vbNewLine & ex.Message.ToString, MsgBoxStyle.Critical, "Envío de correo electrónico")
+        Finally
+            If mailMessage IsNot Nothing Then mailMessage.Dispose()
+            If smtp IsNot Nothing Then smtp.Dispose()
         End Try
     End Sub
 
@@ -372,9 +379,9 @@ SalirError:
         ' The file is read again here because pfCFD_VerifComplemento may have rewritten it since
         ' the first read.
         sXML = System.IO.File.ReadAllText(sArchivo)
-        ' From this point the original content exists only in the backup until the new file is
-        ' written. Any error after this leaves the original path empty.
-        My.Computer.FileSystem.MoveFile(sArchivo, sArchivoResp)
+        ' The backup is a copy: the original stays in place until the new text is written over it,
+        ' so an error after this leaves it as it was.
+        My.Computer.FileSystem.CopyFile(sArchivo, sArchivoResp)
 
         If boQuitarSecEsc Then
             lPos = InStr(1, sXML, "<cfdi:Comprobante", vbTextCompare)
@@ -429,8 +436,7 @@ SalirError:
         End If
 
         ' The XmlDocument path also checks well-formedness: a parse error lands in NotificaError
-        ' with the original already moved to the backup. WriteAllText with Encoding.UTF8 writes a
-        ' byte-order mark.
+        ' with the original untouched. WriteAllText with Encoding.UTF8 writes a byte-order mark.
         If Not boFormato Then
             System.IO.File.WriteAllText(sArchivo, sXML, System.Text.Encoding.UTF8)
         Else

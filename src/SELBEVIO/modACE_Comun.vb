@@ -36,11 +36,11 @@ Partial Module modACE_Comun
         '5_(Default) Incluir año de la fecha de INICIO y TERMINACIÓN si es DIFERENTE
         '6_Incluir año de la fecha de INICIO si es DIFERENTE
         '7_Incluir año de la fecha de TERMINACIÓN si es DIFERENTE
-        boIncAnyo = (byIncAnyo = 1 Or byIncAnyo = 3 Or byIncAnyo = 6 Or ((byIncAnyo = 5 Or byIncAnyo = 7) And Year(fInicio) <> Year(fTerminacion)))
+        boIncAnyo = (byIncAnyo = 1 Or byIncAnyo = 3 Or ((byIncAnyo = 5 Or byIncAnyo = 6) And Year(fInicio) <> Year(fTerminacion)))
         sInicio = pffFecha(fInicio, sFormato, boIncAnyo)
 
         ' Fecha FIN
-        boIncAnyo = (byIncAnyo = 2 Or byIncAnyo = 3 Or byIncAnyo = 7 Or ((byIncAnyo = 5 Or byIncAnyo = 6) And Year(fInicio) <> Year(fTerminacion)))
+        boIncAnyo = (byIncAnyo = 2 Or byIncAnyo = 3 Or ((byIncAnyo = 5 Or byIncAnyo = 7) And Year(fInicio) <> Year(fTerminacion)))
         sFin = pffFecha(fTerminacion, sFormato, boIncAnyo)
 
         ' CONTRUCCION DEL PERIODO 
@@ -386,9 +386,10 @@ Partial Module modACE_Comun
         p.StartInfo.RedirectStandardOutput = True
 
         p.Start()
-        p.WaitForExit()
-
+        ' The output is read before waiting: a child that fills the pipe would wait for the reader.
         sValorDevuelto = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        p.Close()
 
         ' Standard output is copied into sArchivoSalida only if the program did not write that
         ' file itself. When standard output is empty, the file's text becomes the returned value.
@@ -454,7 +455,7 @@ Partial Module modACE_Comun
         findres = FindExecutable(sNomArch, sPath, s)
         s = Mid$(s, 1, InStr(s, Chr(0)) - 1)
 
-        If s = "" And Path.GetExtension(s) = ".xml" Then
+        If s = "" And Path.GetExtension(sNomYUbicArch) = ".xml" Then
             s = Environment.GetEnvironmentVariable("WinDir") & "\notepad.exe"
         ElseIf s = "" Or Path.GetExtension(s) = ".dll" Then
             s = Environment.GetEnvironmentVariable("WinDir") & "\EXPLORER.EXE"
@@ -710,10 +711,10 @@ Partial Module modACE_Comun
             Request.Credentials = Credential
             Request.Method = WebRequestMethods.Ftp.ListDirectoryDetails
             Request.Method = WebRequestMethods.Ftp.ListDirectoryDetails ' archivos a detalle
-            Dim reader As New StreamReader(Request.GetResponse().GetResponseStream())
-            sTxtContenidoFTP = reader.ReadToEnd()
-            Console.WriteLine(sTxtContenidoFTP)
-            reader.Close()
+            Using Response As WebResponse = Request.GetResponse(), reader As New StreamReader(Response.GetResponseStream())
+                sTxtContenidoFTP = reader.ReadToEnd()
+                Console.WriteLine(sTxtContenidoFTP)
+            End Using
         Catch ex As Exception
             ' Any failure returns "", which looks the same as a listing with no text.
             Return ""

@@ -58,7 +58,7 @@ Namespace SELBEVIO
             pfw_Archivo_Eliminar(sArchivoXMLTemp)
             File.WriteAllText(Path:=sArchivoXMLTemp, contents:=sCadena, encoding:=Encoding.UTF8)
 
-            pfrCFDI_DatosXML_Datos(sArchivoXMLTemp, aCFDI)
+            If pfrCFDI_DatosXML_Datos(sArchivoXMLTemp, aCFDI) Then Return True
             aDatos_CFDI = aCFDI
 
             Erase aCFDI

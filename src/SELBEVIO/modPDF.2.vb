@@ -193,7 +193,7 @@ Partial Module modPDF
             pfPDF_Impresion(sImprime, dIniIzq2, dUbicY, dAncho, dAlto, 2, 2, gfx, gfxPrev, font1, PdfSharp.Drawing.XBrushes.Black,
                             brushFondo, False, False, 1, False, 1)
 
-            sImprime = pffNum(dIVATasa, sMilesF & "2", 0)
+            sImprime = pffNum(dAmor, sMilesF & "2", 0)
             pfPDF_Impresion(sImprime, dIniIzq2, dUbicY, dAncho2, dAlto, 2, 2, gfx, gfxPrev, font1, PdfSharp.Drawing.XBrushes.Black,
                             brushFondo, False, False, 1, False, 1)
 
@@ -217,9 +217,9 @@ Partial Module modPDF
             pfPDF_Impresion(sImprime, dIniIzq2, dUbicY, dAncho, dAlto, 2, 2, gfx, gfxPrev, font1, PdfSharp.Drawing.XBrushes.Black,
                             brushFondo, False, False, 1, False, 1)
 
-            ' The total amortization is the VAT amount printed above plus element 12, so 160 + 32
-            ' prints 192.
-            dIVATasa += aDatAmotrA(12)
+            ' The total amortization is the amortization printed above plus element 12, so 200 + 32
+            ' prints 232.
+            dIVATasa = dAmor + aDatAmotrA(12)
 
             sImprime = pffNum(dIVATasa, sMilesF & "2", 0)
             pfPDF_Impresion(sImprime, dIniIzq2, dUbicY, dAncho2, dAlto, 2, 2, gfx, gfxPrev, font1, PdfSharp.Drawing.XBrushes.Black,
@@ -423,15 +423,15 @@ Partial Module modPDF
                                             gfx, gfxPrev, fontB, fontN,
                                             PdfSharp.Drawing.XBrushes.Black, PdfSharp.Drawing.XBrushes.Black, brushFondo, True, False, False, 5, False)
                 If dMaxY < dUbicYAux Then
-                    dMaxY = dMaxY
+                    dMaxY = dUbicYAux
                 End If
                 dAnchoReal += dAncho
             End If
             iConta += 1
         Loop
 
-        ' The next row starts below the last cell returned in the loop, plus the 1.5 gap.
-        dUbicY = dUbicYAux + fontN.Height * dEspaciado * 1.5
+        ' The next row starts below the tallest cell of the row, plus the 1.5 gap.
+        dUbicY = dMaxY + fontN.Height * dEspaciado * 1.5
 
         dAnchoReal = dIniIzq
         sImprime = "Dividendo es distribuido" & vbNewLine & "por sociedades nacionales o extranjeras"
@@ -655,14 +655,14 @@ Partial Module modPDF
                                         gfx, gfxPrev, fontB, fontN,
                                         PdfSharp.Drawing.XBrushes.Black, PdfSharp.Drawing.XBrushes.Black, brushFondo, True, False, False, 5, False)
                 If dMaxY < dUbicYAux Then
-                    dMaxY = dMaxY
+                    dMaxY = dUbicYAux
                 End If
                 dAnchoReal += dAncho
                 iConta += 1
             Loop
 
-            ' The next block starts below the last of the three cells, with the usual 1.5 gap.
-            dUbicY = dUbicYAux + fontN.Height * dEspaciado * 1.5
+            ' The next block starts below the tallest of the three cells, with the usual 1.5 gap.
+            dUbicY = dMaxY + fontN.Height * dEspaciado * 1.5
         End If
 
         If Not objDatosPagoAExtranjeros.Beneficiario Is Nothing Then
