@@ -4,7 +4,7 @@ Imports ACE_CFDI.CFDI_Complementos
 Imports ACE_CFDI33
 Imports ACE_CFDI40
 
-' Carta Porte 2.0 (modCFD.3) y 3.0/3.1, desde data/cartaporte.ini: dos ubicaciones con domicilio,
+' Carta Porte 2.0 (modCFD.CartaPorte20) y 3.0/3.1, desde data/cartaporte.ini: dos ubicaciones con domicilio,
 ' dos mercancías (la primera con dos pedimentos), autotransporte con remolque y una figura.
 Public Class CartaPorteTests
     Private Const BASE As String = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
