@@ -251,7 +251,7 @@ Namespace ACE_CFDI.CFDI_Complementos
                 Next
             End If
 
-            complementosCFDI33 = complementosCFDI33 Or &H80000000
+            complementosCFDI33 = complementosCFDI33 Or ACE_CFDI33.ACE_CFDIv33.Complementos.CartaPorte
             complementoXML.Add(ACE_CFDI33.ACE_CFDIv33.CFDI_CreaComplemento(ACE_CFDI33.ACE_CFDIv33.CFDI_Complementos.CartaPorte, cp, schemaActual))
             schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
             Return False

@@ -17,11 +17,11 @@ Partial Module modCFD
     ''' </summary>
     Public Function pfrCFDI_Complementos_CartaPorte20(ByRef complementoXML As List(Of XmlElement), ByVal schemaActual As String, ByRef schemaCFDI As String,
                                                         ByRef complementosCFDI33 As ACE_CFDIv33.Complementos, ByRef complementosCFDI40 As ACE_CFDIv40.Complementos, ByRef sError As String)
-        ' Both complement flag sets, for 3.3 and 4.0 invoices, get the same constant ORed in
+        ' Both complement flag sets, for 3.3 and 4.0 invoices, get the CartaPorte flag ORed in
         ' before anything is loaded. The flag therefore stays set even when a later step fails and
         ' the function returns True with nothing added to complementoXML.
-        complementosCFDI33 = complementosCFDI33 Or &H80000000
-        complementosCFDI40 = complementosCFDI40 Or &H80000000
+        complementosCFDI33 = complementosCFDI33 Or ACE_CFDIv33.Complementos.CartaPorte
+        complementosCFDI40 = complementosCFDI40 Or ACE_CFDIv40.Complementos.CartaPorte
 
         'Carta Porte
         Dim CartaPorte As New CartaPorte20.CartaPorte

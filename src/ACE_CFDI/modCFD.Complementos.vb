@@ -24,10 +24,6 @@ Partial Module modCFD
         '###################################################
         'SECCION - NOTARIOS PÚBLICOS
         '###################################################
-        Dim aux() As String
-        Dim g As String
-        Dim buff As String
-
         ' wErro is the running index into the current split line while the seller and buyer
         ' records are read.
         Dim wErro As Integer
@@ -231,10 +227,10 @@ Partial Module modCFD
         End If
         complemento1.DatosAdquiriente = comple1_18_2
 
-        ' Bit 13 is ORed into both the 3.3 and 4.0 flag values, leaving any bits already set
-        ' untouched.
-        complementosCFDI33 = complementosCFDI33 Or 1 << 13
-        complementosCFDI40 = complementosCFDI40 Or 1 << 13
+        ' The NotariosPublicos flag is ORed into both the 3.3 and 4.0 flag values, leaving any
+        ' bits already set untouched.
+        complementosCFDI33 = complementosCFDI33 Or ACE_CFDI33.ACE_CFDIv33.Complementos.NotariosPublicos
+        complementosCFDI40 = complementosCFDI40 Or ACE_CFDI40.ACE_CFDIv40.Complementos.NotariosPublicos
 
         Dim xml_9 As XmlElement
 
@@ -247,8 +243,6 @@ Partial Module modCFD
         schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
 
         'COMPLEMENTO. Notarios Públicos - Fin
-
-        aux = Nothing
 
         Return False
     End Function
@@ -336,9 +330,9 @@ Partial Module modCFD
                 wErro = wErro + 1
         End Select
 
-        ' Bit 14 marks the vehicle section in both flag values.
-        complementosCFDI33 = complementosCFDI33 Or 1 << 14
-        complementosCFDI40 = complementosCFDI40 Or 1 << 14
+        ' The VehiculoUsado flag marks the vehicle section in both flag values.
+        complementosCFDI33 = complementosCFDI33 Or ACE_CFDI33.ACE_CFDIv33.Complementos.VehiculoUsado
+        complementosCFDI40 = complementosCFDI40 Or ACE_CFDI40.ACE_CFDIv40.Complementos.VehiculoUsado
         xml_7 = ACE_CFDI33.ACE_CFDIv33.CFDI_CreaComplemento(ACE_CFDI33.ACE_CFDIv33.CFDI_Complementos.VehiculoUsado, complemento63, schemaActual)
         complementoXML.Add(xml_7)
         schemaCFDI = CVTextoSchema(schemaCFDI, schemaActual)
@@ -481,9 +475,9 @@ Partial Module modCFD
 
         MD1.Entidad = complEntidad.ToArray
 
-        ' Bit 20 marks the INE section in both flag values.
-        complementosCFDI33 = complementosCFDI33 Or 1 << 20
-        complementosCFDI40 = complementosCFDI40 Or 1 << 20
+        ' The INE flag marks the INE section in both flag values.
+        complementosCFDI33 = complementosCFDI33 Or ACE_CFDI33.ACE_CFDIv33.Complementos.INE
+        complementosCFDI40 = complementosCFDI40 Or ACE_CFDI40.ACE_CFDIv40.Complementos.INE
         Dim xml_17 As XmlElement
         xml_17 = ACE_CFDI33.ACE_CFDIv33.CFDI_CreaComplemento(ACE_CFDI33.ACE_CFDIv33.CFDI_Complementos.INE, MD1, schemaActual)
         complementoXML.Add(xml_17)

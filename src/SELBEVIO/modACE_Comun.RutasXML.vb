@@ -141,8 +141,8 @@ NotificaError:
             Dim lLong As Long = sPath.LastIndexOf("."c)
             ' A dot before the last backslash belongs to a folder name, so the file has no
             ' extension.
-            If lLong < lPos Then lLong = CType(sPath.Length, Long)
-            If boIncExt Then lLong = CType(sPath.Length, Long)
+            If lLong < lPos Then lLong = sPath.Length
+            If boIncExt Then lLong = sPath.Length
             lLong = lLong - lPos
             Return Mid$(sPath, CInt(lPos + 1), CInt(lLong))
         Else

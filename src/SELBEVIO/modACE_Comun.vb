@@ -360,7 +360,6 @@ Partial Module modACE_Comun
 
     Public Sub pfw_Proceso(ByVal sExe As String, ByVal sParametros As String, ByRef sValorDevuelto As String, Optional ByVal sArchivoSalida As String = "", Optional ByVal boValorDevuelto As Boolean = True, Optional ByVal boCrea_ArchivoSalida As Boolean = True, Optional ByVal boVerifShell As Boolean = False, Optional ByVal boShell_ArchivoSalida As Boolean = False)
         'sExe es obligatorio indicarlo... sin el no hace nada
-        Dim ProcessStartInfo As System.Diagnostics.ProcessStartInfo
         Dim p As System.Diagnostics.Process
 
         ' The old output file is deleted first, so every later FileExists check means the file was
