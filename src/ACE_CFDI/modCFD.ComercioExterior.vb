@@ -213,20 +213,20 @@ Partial Module modCFD
 
         ' Domicilio is an array, so the single parsed address is wrapped in a one-element list
         ' first.
-        Dim listadomicilioscomercioexteriordestinatario As List(Of ComercioExteriorDestinatarioDomicilio) = New List(Of ComercioExteriorDestinatarioDomicilio)
-        listadomicilioscomercioexteriordestinatario.Add(ComercioExteriorDestinatarioDomicilio)
-        ComercioExteriorDestinatario.Domicilio = listadomicilioscomercioexteriordestinatario.ToArray()
+        Dim listaDomiciliosDestinatario As List(Of ComercioExteriorDestinatarioDomicilio) = New List(Of ComercioExteriorDestinatarioDomicilio)
+        listaDomiciliosDestinatario.Add(ComercioExteriorDestinatarioDomicilio)
+        ComercioExteriorDestinatario.Domicilio = listaDomiciliosDestinatario.ToArray()
 
-        Dim listadestinatarios As List(Of ComercioExteriorDestinatario) = New List(Of ComercioExteriorDestinatario)
+        Dim listaDestinatarios As List(Of ComercioExteriorDestinatario) = New List(Of ComercioExteriorDestinatario)
         ' The recipient is attached only when it has a name, a tax id or a street, as the owner above.
         If Not String.IsNullOrEmpty(ComercioExteriorDestinatario.Nombre) Or Not String.IsNullOrEmpty(ComercioExteriorDestinatario.NumRegIdTrib) Or Not String.IsNullOrEmpty(ComercioExteriorDestinatarioDomicilio.Calle) Then
-            listadestinatarios.Add(ComercioExteriorDestinatario)
+            listaDestinatarios.Add(ComercioExteriorDestinatario)
         End If
-        complemento.Destinatario = listadestinatarios.ToArray()
+        complemento.Destinatario = listaDestinatarios.ToArray()
 
         'Mercancias
         If oDatos.Length > 40 Then
-            Dim listamercanciascomercioexterior As New List(Of ComercioExteriorMercancia)
+            Dim listaMercancias As New List(Of ComercioExteriorMercancia)
 
             iPosicion = 41
 
@@ -237,7 +237,7 @@ Partial Module modCFD
             For iPos As Int32 = iPosicion To oDatos.Length - 1
                 'Mercancia
                 If oDatos(iPos) = "DM_PR" Then
-                    If Not ComercioExteriorMercancia Is Nothing Then listamercanciascomercioexterior.Add(ComercioExteriorMercancia)
+                    If Not ComercioExteriorMercancia Is Nothing Then listaMercancias.Add(ComercioExteriorMercancia)
                     ComercioExteriorMercancia = New ComercioExteriorMercancia()
 
                     ComercioExteriorMercancia.NoIdentificacion = CVTextoCfdi(oDatos(iPos + 5))
@@ -261,16 +261,16 @@ Partial Module modCFD
                     ComercioExteriorMercanciaDescripcionesEspecificas.SubModelo = CVTextoCfdi(oDatos(iPos + 7))
                     ComercioExteriorMercanciaDescripcionesEspecificas.NumeroSerie = CVTextoCfdi(oDatos(iPos + 8))
 
-                    Dim listacomercioexteriormercanciadescripcionesespecificas As List(Of ComercioExteriorMercanciaDescripcionesEspecificas) = New List(Of ComercioExteriorMercanciaDescripcionesEspecificas)
-                    listacomercioexteriormercanciadescripcionesespecificas.Add(ComercioExteriorMercanciaDescripcionesEspecificas)
-                    ComercioExteriorMercancia.DescripcionesEspecificas = listacomercioexteriormercanciadescripcionesespecificas.ToArray()
+                    Dim listaDescripcionesEspecificas As List(Of ComercioExteriorMercanciaDescripcionesEspecificas) = New List(Of ComercioExteriorMercanciaDescripcionesEspecificas)
+                    listaDescripcionesEspecificas.Add(ComercioExteriorMercanciaDescripcionesEspecificas)
+                    ComercioExteriorMercancia.DescripcionesEspecificas = listaDescripcionesEspecificas.ToArray()
                 End If
             Next
 
             ' A good is added to the list only when the next "DM_PR" is seen, so the last one is
             ' added here after the loop.
-            If Not ComercioExteriorMercancia Is Nothing Then listamercanciascomercioexterior.Add(ComercioExteriorMercancia)
-            complemento.Mercancias = listamercanciascomercioexterior.ToArray()
+            If Not ComercioExteriorMercancia Is Nothing Then listaMercancias.Add(ComercioExteriorMercancia)
+            complemento.Mercancias = listaMercancias.ToArray()
 
         End If
 
@@ -369,9 +369,9 @@ Partial Module modCFD
         leyenda.textoLeyenda = oDatos(5)
 
         ' Leyenda is an array, and only this one legend is put into it.
-        Dim listaleyendas As List(Of LeyendasFiscalesLeyenda) = New List(Of LeyendasFiscalesLeyenda)
-        listaleyendas.Add(leyenda)
-        Complemento.Leyenda = listaleyendas.ToArray()
+        Dim listaLeyendas As List(Of LeyendasFiscalesLeyenda) = New List(Of LeyendasFiscalesLeyenda)
+        listaLeyendas.Add(leyenda)
+        Complemento.Leyenda = listaLeyendas.ToArray()
 
         'complementos
         complementosCFDI33 = complementosCFDI33 Or ACE_CFDI33.ACE_CFDIv33.Complementos.LeyendasFiscales

@@ -442,10 +442,10 @@ Partial Module modCFD
         ' A Complemento node is attached only when at least one supplement element was built, so a
         ' plain receipt carries none.
         If (complementoXML IsNot Nothing) And complementoXML.Count > 0 Then
-            Dim complementosr As New RetencionesComplemento
-            complementosr.Any = complementoXML.ToArray
+            Dim complementoRetencion As New RetencionesComplemento
+            complementoRetencion.Any = complementoXML.ToArray
 
-            retencion.Complemento = complementosr
+            retencion.Complemento = complementoRetencion
         End If
 
         ' Reaching this point means every requested supplement was supported and built.

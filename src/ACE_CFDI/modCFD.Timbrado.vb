@@ -14,7 +14,7 @@ Partial Module modCFD
 
         Dim oCer As New Certificado
         Dim oCom As ACE_CFDI33.ACE_CFDIv33.Complementos = Nothing
-        Dim Org As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
+        Dim complementoXML As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
         Dim xsiSchemaLocation As String = "http://www.sat.gob.mx/cfd/3 http://www.sat.gob.mx/sitio_internet/cfd/3/cfdv33.xsd"
         Dim proceso As New frmUTC_Proceso
         frmProceso = proceso
@@ -74,10 +74,10 @@ Partial Module modCFD
                 xsiSchemaLocation = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
                 comprobante.TipoDeComprobante = cTipoComp
                 Dim EsVersionParaAdenda As Integer = 0
-                ' The builder fills comprobante, oCer, oCom and Org from the INI file, and
+                ' The builder fills comprobante, oCer, oCom and complementoXML from the INI file, and
                 ' CFDI_CreaXML then receives these same objects, so the builder must succeed
                 ' first.
-                If Not pfrCFDIv40_Comprobante(comprobante, oCer, oCom, Org, xsiSchemaLocation, proceso, EsVersionParaAdenda, sError) Then
+                If Not pfrCFDIv40_Comprobante(comprobante, oCer, oCom, complementoXML, xsiSchemaLocation, proceso, EsVersionParaAdenda, sError) Then
                     Return False
                 End If
                 sError = "Creando Timbre ACE_CFDIv" & VersionCFDI
@@ -91,7 +91,7 @@ Partial Module modCFD
                 Dim bAdenda As Boolean = aTFD <> "NO"
                 ' timbre40 is the object later handed to pfrCFDIv40_TimbreFiscal when stamping was
                 ' requested.
-                If Not ACE_CFDI40.ACE_CFDIv40.CFDI_CreaXML(comprobante, oCer, sNomArchivo, API_KEY, boTimbrado, Org, oCom, gsPathApp, xsiSchemaLocation, False, sArchivoIni, EsVersionParaAdenda, CSD64, bCSDSE, bAdenda, CFDI_Configuracion, proceso, timbre40, cadenaoriginal, advertencias) Then
+                If Not ACE_CFDI40.ACE_CFDIv40.CFDI_CreaXML(comprobante, oCer, sNomArchivo, API_KEY, boTimbrado, complementoXML, oCom, gsPathApp, xsiSchemaLocation, False, sArchivoIni, EsVersionParaAdenda, CSD64, bCSDSE, bAdenda, CFDI_Configuracion, proceso, timbre40, cadenaoriginal, advertencias) Then
                     pfwIni_Guardar(sArchivoIni, "ACE", "Advertencias", advertencias, True)
                     ' The status label text is saved so that whoever reads the INI file sees the
                     ' last status.
@@ -107,7 +107,7 @@ Partial Module modCFD
             sError = "Creando Timbre Retención ACE_CFDIv" & VersionCFDI & " (c)"
             Dim comprobante20 As New ACE_Timbrado.Retenciones20.Retenciones
             Dim CompltRet20 As ACE_Timbrado.Retenciones20.Timbrado.ComplementosRetenciones = Nothing
-            If Not pfrCFDIv40_Retenciones20(comprobante20, oCer, CompltRet20, Org, xsiSchemaLocation, proceso, sError) Then
+            If Not pfrCFDIv40_Retenciones20(comprobante20, oCer, CompltRet20, complementoXML, xsiSchemaLocation, proceso, sError) Then
                 Return False
             End If
             sError = "Creando Timbre ACE_CFDIv40 retenciones"
@@ -115,7 +115,7 @@ Partial Module modCFD
             Dim advertencias As String = ""
             ' Unlike the invoice path, this path also appends the warnings to sError, so the
             ' caller sees them in the error text.
-            If Not ACE_CFDI40.ACE_CFDIv40.CFDI_CreaXML_Retenciones(comprobante20, oCer, sNomArchivo, API_KEY, boTimbrado, Org, CompltRet20, gsPathApp, xsiSchemaLocation, True, sArchivoIni, proceso, timbre40, cadenaoriginal, advertencias) Then
+            If Not ACE_CFDI40.ACE_CFDIv40.CFDI_CreaXML_Retenciones(comprobante20, oCer, sNomArchivo, API_KEY, boTimbrado, complementoXML, CompltRet20, gsPathApp, xsiSchemaLocation, True, sArchivoIni, proceso, timbre40, cadenaoriginal, advertencias) Then
                 sError = sError + ", " + advertencias
                 pfwIni_Guardar(sArchivoIni, "ACE", "Advertencias", advertencias, True)
                 pfwIni_Guardar(sArchivoIni, "ACE", "Estado", frmProceso.lbEstado.Text, True)
@@ -157,7 +157,7 @@ Partial Module modCFD
         Dim comprobante As New Comprobante
         Dim oCer As New Certificado
         Dim oCom As ACE_CFDI33.ACE_CFDIv33.Complementos = Nothing
-        Dim Org As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
+        Dim complementoXML As System.Collections.Generic.List(Of System.Xml.XmlElement) = New System.Collections.Generic.List(Of System.Xml.XmlElement)
         Dim xsiSchemaLocation As String = "http://www.sat.gob.mx/cfd/3 http://www.sat.gob.mx/sitio_internet/cfd/3/cfdv33.xsd"
         Dim proceso As New frmUTC_Proceso
         frmProceso = proceso
@@ -197,7 +197,7 @@ Partial Module modCFD
         If (Not String.IsNullOrEmpty(ConfiguracionXslt)) AndAlso ConfiguracionXslt = "Local" Then CFDI_Configuracion.Xlst = ManejoXslt.Local
         sError = "Creando Timbre ACE_CFDIv33 (c)"
         ' The 3.3 builder takes no adenda version argument, unlike the 4.0 builder.
-        If Not pfrCFDIv33_Comprobante(comprobante, oCer, oCom, Org, xsiSchemaLocation, proceso, sError) Then
+        If Not pfrCFDIv33_Comprobante(comprobante, oCer, oCom, complementoXML, xsiSchemaLocation, proceso, sError) Then
             Return False
         End If
         Dim timbre As New TimbreFiscalDigital
@@ -214,7 +214,7 @@ Partial Module modCFD
             sNomArchivo,
             API_KEY,
             boTimbrado,
-            Org,
+            complementoXML,
             oCom,
             gsPathApp,
             xsiSchemaLocation,

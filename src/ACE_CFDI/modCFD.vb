@@ -836,10 +836,10 @@ Partial Module modCFD
                 ' collected for it.
                 If Not IsNothing(complementoXML) Then
                     If complementoXML.Count > 0 Then
-                        Dim complementoConcepto2 As New ComprobanteConceptoComplementoConcepto
+                        Dim complementoDelConcepto As New ComprobanteConceptoComplementoConcepto
 
-                        complementoConcepto2.Any = complementoXML.ToArray
-                        vloConcepto.ComplementoConcepto = complementoConcepto2
+                        complementoDelConcepto.Any = complementoXML.ToArray
+                        vloConcepto.ComplementoConcepto = complementoDelConcepto
                     End If
                 End If
 
@@ -1360,14 +1360,14 @@ Partial Module modCFD
 
                     complementosCFDI = complementosCFDI Or ACE_CFDIv33.Complementos.Donatarias
 
-                    Dim complementoConcepto1 As XmlElement
-                    complementoConcepto1 = CFDI_CreaComplemento(ACE_CFDIv33.CFDI_Complementos.Donatarias,
+                    Dim complementoDonatarias As XmlElement
+                    complementoDonatarias = CFDI_CreaComplemento(ACE_CFDIv33.CFDI_Complementos.Donatarias,
                                                             cfdDonatarias,
                                                             prefix_add)
 
                     ' The Donatarias element joins the invoice-level list after any elements added
                     ' by earlier helpers.
-                    complementoXML.Add(complementoConcepto1)
+                    complementoXML.Add(complementoDonatarias)
 
                     ' recuperar el Schema
                     schemaCFDI = CVTextoSchema(schemaCFDI,
@@ -1584,12 +1584,12 @@ Partial Module modCFD
             ' Complemento is set with whatever invoice-level elements were collected, possibly
             ' none.
             If Not IsNothing(complementoXML) Then
-                Dim complementoConcepto1 As New ComprobanteComplemento
+                Dim complementoComprobante As New ComprobanteComplemento
 
-                complementoConcepto1.Any = complementoXML.ToArray
+                complementoComprobante.Any = complementoXML.ToArray
 
                 Dim complementos As New List(Of ComprobanteComplemento)
-                complementos.Add(complementoConcepto1)
+                complementos.Add(complementoComprobante)
                 comprobante.Complemento = complementos.ToArray
 
             End If
