@@ -355,7 +355,7 @@ Partial Module modCFD
                                                                , ByRef sError As String) As Object
 
         '###################################################
-        'SECCION 21 - INE
+        'SECCION - INE
         '###################################################
 
         Dim aux() As String

@@ -124,8 +124,8 @@ Partial Module modCFD
 
         ' The internal folio is the series text followed by the folio text, so "A" and "15" give
         ' "A15".
-        Dim sFolioInt As String = pfwIni_Leer(sArchivoIni, seccion, "Serie", "") & pfwIni_Leer(sArchivoIni, seccion, "Folio", "")
-        retencion.FolioInt = sFolioInt
+        Dim sValor As String = pfwIni_Leer(sArchivoIni, seccion, "Serie", "") & pfwIni_Leer(sArchivoIni, seccion, "Folio", "")
+        retencion.FolioInt = sValor
 
         retencion.FechaExp = pfwIni_Leer(sArchivoIni, seccion, "FechaT", "")
         retencion.LugarExpRetenc = pfwIni_Leer(sArchivoIni, seccion, "LugarExpedicion", "")
@@ -151,12 +151,12 @@ Partial Module modCFD
 
         ' The count only turns on the related-CFDI block when it is numeric and above zero, so "",
         ' "abc", "0" and "-3" all leave it off.
-        sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "CfdiRelacionados", "")
+        sValor = pfwIni_Leer(sArchivoIni, seccion, "CfdiRelacionados", "")
         Dim iConceptos As Integer = 0
-        If sFolioInt <> "" Then
-            If IsNumeric(sFolioInt) Then
-                If CLng(sFolioInt) > 0 Then
-                    iConceptos = CLng(sFolioInt)
+        If sValor <> "" Then
+            If IsNumeric(sValor) Then
+                If CLng(sValor) > 0 Then
+                    iConceptos = CLng(sValor)
                 End If
             End If
         End If
@@ -260,12 +260,12 @@ Partial Module modCFD
 
         ' The count follows the same rule as the related-CFDI count: only a positive numeric value
         ' adds entries.
-        sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "Conceptos", "")
+        sValor = pfwIni_Leer(sArchivoIni, seccion, "Conceptos", "")
         iConceptos = 0
-        If sFolioInt <> "" Then
-            If IsNumeric(sFolioInt) Then
-                If CLng(sFolioInt) > 0 Then
-                    iConceptos = CLng(sFolioInt)
+        If sValor <> "" Then
+            If IsNumeric(sValor) Then
+                If CLng(sValor) > 0 Then
+                    iConceptos = CLng(sValor)
                 End If
             End If
         End If
@@ -283,12 +283,12 @@ Partial Module modCFD
             ' A base below 0.01 is kept off the XML through its Specified flag.
             impRetenidos.BaseRetSpecified = (impRetenidos.BaseRet >= 0.01)
 
-            sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "ImpuestoRet" & Format(i - 1, "0"), "")
+            sValor = pfwIni_Leer(sArchivoIni, seccion, "ImpuestoRet" & Format(i - 1, "0"), "")
 
             impRetenidos.ImpuestoRetSpecified = True
             ' Codes written with one, two or three digits are normalized to three, so "2" and "02"
             ' both give "002". Any other value, including an empty one, omits the tax attribute.
-            Select Case sFolioInt
+            Select Case sValor
                 Case "1", "01", "001"
                     impRetenidos.ImpuestoRet = "001"
                 Case "2", "02", "002"
@@ -331,13 +331,13 @@ Partial Module modCFD
         schemaCFDI = sNamespaceComplemento
         seccion = "Complementos"
 
-        sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "Complementos", "")
+        sValor = pfwIni_Leer(sArchivoIni, seccion, "Complementos", "")
         ' An empty value means no supplements, so none of the flag tests below succeed.
-        If sFolioInt = "" Then sFolioInt = "0"
+        If sValor = "" Then sValor = "0"
 
         ' The integer is read as a set of bit flags, so one INI value can request several
         ' supplements at once.
-        Dim complementosSolicitados As Timbrado.ComplementosRetenciones = CInt(sFolioInt)
+        Dim complementosSolicitados As Timbrado.ComplementosRetenciones = CInt(sValor)
 
         ' The Retenciones flag is always present, and each supplement that is built is OR-ed in
         ' after it.
@@ -347,12 +347,12 @@ Partial Module modCFD
         If complementosSolicitados.HasFlag(Timbrado.ComplementosRetenciones.Dividendos) Then
             sError = "Error al cargar los datos del complemento Dividendos"
             fProceso.ActualizarProgreso(18, "Cargando datos de los Complementos del CFDI")
-            sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "Compl_Dividendos", "")
+            sValor = pfwIni_Leer(sArchivoIni, seccion, "Compl_Dividendos", "")
 
             Dim miDividendo As New Global.Dividendos
             ' The dividend supplement arrives as JSON text in Complementos/Compl_Dividendos and is
             ' deserialized directly into the Dividendos type.
-            miDividendo = JsonConvert.DeserializeObject(Of Global.Dividendos)(sFolioInt)
+            miDividendo = JsonConvert.DeserializeObject(Of Global.Dividendos)(sValor)
             ' A remainder whose ProporcionRemSpecified flag is False is removed, so no Remanente
             ' node is written for it.
             If miDividendo.Remanente IsNot Nothing Then
@@ -374,11 +374,11 @@ Partial Module modCFD
             sError = "Complemento no relacionado. Pagos a extranjeros"
 
             fProceso.ActualizarProgreso(18, "Cargando datos de los Complementos del CFDI")
-            sFolioInt = pfwIni_Leer(sArchivoIni, seccion, "Compl_PagoExtranjero", "")
+            sValor = pfwIni_Leer(sArchivoIni, seccion, "Compl_PagoExtranjero", "")
 
             Dim miPagoAExtranjero As New Global.Pagosaextranjeros
             ' The foreign-payment supplement is likewise read as JSON, from Compl_PagoExtranjero.
-            miPagoAExtranjero = JsonConvert.DeserializeObject(Of Global.Pagosaextranjeros)(sFolioInt)
+            miPagoAExtranjero = JsonConvert.DeserializeObject(Of Global.Pagosaextranjeros)(sValor)
 
             complementosCFDI = complementosCFDI Or Timbrado.ComplementosRetenciones.PagosaExtranjeros
 
