@@ -3,7 +3,8 @@ Imports ACE_CFDI.modCFD
 Imports ACE_CFDI33
 Imports ACE_CFDI40
 
-' Los complementos de modCFD (Nomina12, Complementos y ComercioExterior), llamados como los llaman los generadores del CFDI.
+' Los complementos de modCFD (Nomina12, Complementos y ComercioExterior), llamados como los
+' llaman los generadores del CFDI.
 Public Class ComplementosTests
     Private Const BASE As String = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
     Private lista As New List(Of XmlElement)

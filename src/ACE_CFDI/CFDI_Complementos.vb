@@ -116,7 +116,7 @@ Namespace ACE_CFDI.CFDI_Complementos
                 Dim iDetalle As Integer = CVGrupoCantidad(sArchivoIni, "Compl_CartaPorte_Mercancias", "DetalleMercancia_" & sMercancia)
                 If iDetalle > 0 Then
                     If pfCartaPorte_Mercancias_DetalleMercancia(sArchivoIni, K, 1, sKeyUbicacion, sKeyFiguraTransporte, sDatos, False) Then
-                        sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-{1}) de la Carta de Porte", K, 1)
+                        sError = String.Format("Error al cargar las Mercancías Detalle Mercancías ({0}-1) de la Carta de Porte", K)
                         Return True
                     End If
                     oMercancia.DetalleMercancia = pfCartaPorte_Llenar(New CartaPorteMercanciasMercanciaDetalleMercancia, sDatos)

@@ -74,8 +74,8 @@ Partial Module modCFD
                 xsiSchemaLocation = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
                 comprobante.TipoDeComprobante = cTipoComp
                 Dim EsVersionParaAdenda As Integer = 0
-                ' The builder fills comprobante, oCer, oCom and complementoXML from the INI file, and
-                ' CFDI_CreaXML then receives these same objects, so the builder must succeed
+                ' The builder fills comprobante, oCer, oCom and complementoXML from the INI file,
+                ' and CFDI_CreaXML then receives these same objects, so the builder must succeed
                 ' first.
                 If Not pfrCFDIv40_Comprobante(comprobante, oCer, oCom, complementoXML, xsiSchemaLocation, proceso, EsVersionParaAdenda, sError) Then
                     Return False

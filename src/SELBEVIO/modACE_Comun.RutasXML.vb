@@ -247,9 +247,10 @@ NotificaError:
         Else
             ' Mono names only the current process after the program: the other copies carry the
             ' runtime's name (mono-sgen), and their command line names the program's exe.
-            For Each p As Process In Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(Process.GetCurrentProcess.MainModule.FileName))
-                If p.Id <> Process.GetCurrentProcess.Id AndAlso IO.File.Exists("/proc/" & p.Id & "/cmdline") Then
-                    If IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(Chr(0)).Any(Function(sArg) IO.Path.GetFileName(sArg) = Process.GetCurrentProcess.ProcessName & ".exe") Then Return True
+            Dim pActual As Process = Process.GetCurrentProcess
+            For Each p As Process In Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(pActual.MainModule.FileName))
+                If p.Id <> pActual.Id AndAlso IO.File.Exists("/proc/" & p.Id & "/cmdline") Then
+                    If IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(Chr(0)).Any(Function(sArg) IO.Path.GetFileName(sArg) = pActual.ProcessName & ".exe") Then Return True
                 End If
             Next
             Return False
